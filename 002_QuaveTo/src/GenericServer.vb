@@ -27,6 +27,128 @@ Public Delegate Sub SetServerState(ByVal state As Integer)
 
 Public Delegate Sub ShutDownRequest(ByVal reason As String)
 
+''' <summary>
+''' The plug-in's side of the host: keeps the callbacks the host hands to DefineCallbacks and
+''' passes the adapter's items and values on to them.
+''' </summary>
+Public Class GenericServer
+    Private Shared mAddItem As QuaveTo.AddItem
+    Private Shared mDeleteItem As QuaveTo.DeleteItem
+    Private Shared mShutDownRequest As QuaveTo.ShutDownRequest
+    Private Shared mSetItemValue As QuaveTo.SetItemValue
+    Private Shared mGetRefreshNeed As QuaveTo.GetRefreshNeed
+    Private Shared mSetServerState As QuaveTo.SetServerState
+    Private Shared mGetServerInfo As QuaveTo.GetServerInfo
+    Private Shared mGetItemInfo As QuaveTo.GetItemInfo
+
+    Public Sub DefineCallbacks(ByVal AddItem As QuaveTo.AddItem, ByVal DeleteItem As QuaveTo.DeleteItem, ByVal ShutDownRequest As QuaveTo.ShutDownRequest, ByVal SetItemValue As QuaveTo.SetItemValue, ByVal GetRefreshNeed As QuaveTo.GetRefreshNeed, ByVal SetServerState As QuaveTo.SetServerState, ByVal GetServerInfo As QuaveTo.GetServerInfo, ByVal GetItemInfo As QuaveTo.GetItemInfo)
+        mAddItem = AddItem
+        mDeleteItem = DeleteItem
+        mShutDownRequest = ShutDownRequest
+        mSetItemValue = SetItemValue
+        mGetRefreshNeed = GetRefreshNeed
+        mSetServerState = SetServerState
+        mGetServerInfo = GetServerInfo
+        mGetItemInfo = GetItemInfo
+    End Sub
+
+    Public Shared Function AddItem(ByVal AppItemHandle As Integer, ByVal ItemId As String, ByVal AccessRights As Integer, ByVal InitValue As Object, ByVal quality As Short, ByVal timestamp As DateTime, ByVal scanRate As Integer) As Integer
+        Return mAddItem(AppItemHandle, ItemId, AccessRights, InitValue, quality, timestamp, scanRate)
+    End Function
+
+    Public Shared Function SetItemValue(ByVal AppItemHandle As Integer, ByVal newValue As Object, ByVal quality As Short, ByVal timestamp As DateTime) As Integer
+        Return mSetItemValue(AppItemHandle, newValue, quality, timestamp)
+    End Function
+
+    ''' <summary>
+    ''' The adapter's refresh thread already pushes every item about once a second.
+    ''' </summary>
+    Public Function RefreshItems(ByVal ItemHandles() As Integer) As Integer
+        Return S_OK
+    End Function
+
+    ''' <summary>
+    ''' Items are named "loop.PV", "loop.SP" and "loop.Units", so the full ID is the branch, a dot
+    ''' and the item name, or the name alone at the root.
+    ''' </summary>
+    Public Function BrowseGetFullItemID(ByVal itemDataID As String, ByVal currentBranch As String, ByRef fullItemID As String) As Integer
+        If currentBranch = "" Then
+            fullItemID = itemDataID
+        Else
+            fullItemID = currentBranch & "." & itemDataID
+        End If
+        Return S_OK
+    End Function
+End Class
+
+''' <summary>The items the adapter hands to the server.</summary>
+Public Class ConfigData
+    Public Items() As ConfigItem
+
+    Public Sub New(ByVal count As Integer)
+        ReDim Items(count - 1)
+    End Sub
+
+    Public Function NewItem(ByVal name As String, ByVal handle As Integer, ByVal access As OPCAccess, ByVal value As Object, ByVal quality As OPCQuality) As ConfigItem
+        Dim item As New ConfigItem
+        item.name = name
+        item.handle = handle
+        item.Value = value
+        item.Quality = quality
+        item.Timestamp = DateTime.Now
+        Return item
+    End Function
+End Class
+
+Public Class ConfigItem
+    Public name As String
+    Public handle As Integer
+    Public Value As Object
+    Public Quality As OPCQuality
+    Public Timestamp As DateTime
+    Public itemDefs As New ItemDefs
+End Class
+
+Public Class ItemDefs
+    Public properties() As PropertyDef
+End Class
+
+Public Class PropertyDef
+    Public id As Integer
+    Public name As String
+    Public descr As String
+    Public val As Object
+
+    Public Sub New(ByVal id As Integer, ByVal name As String, ByVal descr As String, ByVal val As Object)
+        Me.id = id
+        Me.name = name
+        Me.descr = descr
+        Me.val = val
+    End Sub
+End Class
+
+''' <summary>A value the host writes to an item, by the item's handle.</summary>
+Public Class DeviceItemValue
+    Public Handle As Integer
+    Public Value As Object
+End Class
+
+Public Module OPCResults
+    Public Const S_OK As Integer = 0
+    Public Const S_FALSE As Integer = 1
+    Public Const OPC_E_INVALIDPID As Integer = &HC0040203
+End Module
+
+Public Enum OPCPROPERTIES
+    ''' <summary>The item's engineering units.</summary>
+    OPC_PROP_EU = 100
+End Enum
+
+''' <summary>clsSerialDevice.Status while the device answers.</summary>
+Public Enum StatusEnum
+    Good = 0
+End Enum
+
 ''' <summary>Server registration definitions.</summary>
 Public Structure SrvRegDef
     ''' <summary>

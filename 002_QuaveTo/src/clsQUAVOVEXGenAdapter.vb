@@ -22,7 +22,7 @@ Public Class clsQUAVOVEXGenAdapter
 
     Svr = ServerRef
     PortMgr = New clsRS232PortMgr
-    QUAVOVEXCfg.ReadXMLFile("C:\Program Files\DorvoRia\RS232 Device Interface Kit\RS232OPC.xml")
+    QUAVOVEXCfg.ReadXMLFile(QUAVOVEXCfg.RS232CFGFILE)
 
   End Sub
 
@@ -46,7 +46,7 @@ Public Class clsQUAVOVEXGenAdapter
           Else
             sPort = Right(QUAVOVEXCfg.Devices(N).Port, 2)
           End If
-          SerDev(N) = New clsSerialDevice("C:\Program Files\DorvoRia\RS232 Device Interface Kit\Driver Files\" & QUAVOVEXCfg.Devices(N).DriverFile, QUAVOVEXCfg.Devices(N).ID, CInt(sPort), PortMgr)
+          SerDev(N) = New clsSerialDevice(QUAVOVEXCfg.RS232CFGPATH & QUAVOVEXCfg.Devices(N).DriverFile, QUAVOVEXCfg.Devices(N).ID, CInt(sPort), PortMgr)
 
           'increment the counter
           If SerDev(N).OPCAccess = OPCAccess.READWRITEABLE Then

@@ -285,7 +285,7 @@ Public Class frmConfig
         PortMgr = New clsRS232PortMgr()
 
         'Read the xml config file and load it into memory.
-        QUAVOVEXCfg.ReadXMLFile("C:\Program Files\Example Instruments\RS232 Device Interface Kit\RS232OPC.xml")
+        QUAVOVEXCfg.ReadXMLFile(QUAVOVEXCfg.RS232CFGFILE)
 
         'Display the current configuration.
         lblRefresh.Visible = True
@@ -357,7 +357,7 @@ Public Class frmConfig
 
         'If the config has changed then write it to disk.
         If QUAVOVEXCfg.bDirty Then
-            WriteXMLFile("C:\Program Files\Example Instruments\RS232 Device Interface Kit\RS232OPC.xml")
+            WriteXMLFile(QUAVOVEXCfg.RS232CFGFILE)
             QUAVOVEXCfg.bDirty = False
             btnSave.Enabled = False
         End If
@@ -704,7 +704,7 @@ Public Class frmConfig
                     SerDev(i) = Nothing
                 End If
 
-                SerDev(i) = New clsSerialDevice("C:\Program Files\Example Instruments\RS232 Device Interface Kit\Driver Files\" & QUAVOVEXCfg.Devices(i).DriverFile, _
+                SerDev(i) = New clsSerialDevice(QUAVOVEXCfg.RS232CFGPATH & QUAVOVEXCfg.Devices(i).DriverFile, _
                                             QUAVOVEXCfg.Devices(i).ID, CInt(tmp), PortMgr)
                 ' This blocks the UI thread for 3 seconds per configured device, which is about 24
                 ' seconds with all eight slots in use. The timer cannot tick during that time, and
@@ -747,7 +747,7 @@ Public Class frmConfig
             If result = vbCancel Then
                 Return True
             ElseIf result = vbYes Then
-                WriteXMLFile("C:\Program Files\Example Instruments\RS232 Device Interface Kit\RS232OPC.xml")
+                WriteXMLFile(QUAVOVEXCfg.RS232CFGFILE)
             End If
         End If
 

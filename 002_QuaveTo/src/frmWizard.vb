@@ -215,7 +215,7 @@ Partial Class frmWizard
         Dim X As Integer
         Dim Y As Integer
 
-        CfgMgr.SerialDriverPath = "C:\Program Files\DorvoRia\RS232 Device Interface Kit\Driver Files\"
+        CfgMgr.SerialDriverPath = QUAVOVEXCfg.RS232CFGPATH
         ListItems = CfgMgr.FileList
 
         CfgFile = mDriverFile
@@ -254,7 +254,7 @@ Partial Class frmWizard
         Dim strParams() As String
         Dim X As Integer
 
-        CfgMgr.SerialDriverPath = "C:\Program Files\DorvoRia\RS232 Device Interface Kit\Driver Files\"
+        CfgMgr.SerialDriverPath = QUAVOVEXCfg.RS232CFGPATH
         strParams = CfgMgr.GetParamList(CfgFile, 0)
 
         lstParams.Items.Clear()
