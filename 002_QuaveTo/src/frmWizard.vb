@@ -2,7 +2,7 @@ Partial Class frmWizard
     Private mCtrlr As clsCtrlConfig
     Private mPort As String
     ''' <summary>
-    ''' Stays True unless Finish succeeds. Callers read Cancel after the form hides.
+    ''' Stays True unless Finish succeeds. Callers read Cancel after the form closes.
     ''' </summary>
     Private mCancel As Boolean = True
     Private mEditStep As Integer = 1
@@ -76,7 +76,7 @@ Partial Class frmWizard
 
     Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
         mCancel = True
-        Me.Hide()
+        Me.Close()
     End Sub
 
     Private Sub cmdNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdNext.Click
@@ -154,7 +154,7 @@ Partial Class frmWizard
             mCtrlr.Port = mPort
             mCtrlr.Units = mUnits
             mCancel = False
-            Me.Hide()
+            Me.Close()
         Else
             'Name is taken 
             MsgBox("The controller name already exists.  Please enter a unique name.", , "RS232 Device Interface Kit")

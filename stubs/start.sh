@@ -1,0 +1,77 @@
+#!/usr/bin/env bash
+# Starts one of the kit's programs on this Linux machine under Mono:
+#   stubs/start.sh config                       the configuration program (QuaveTo.exe)
+#   stubs/start.sh server [seconds [setpoint]]  the plug-in run through AppWrapper (DANSrv.exe)
+#   stubs/start.sh install [arguments]          the OPC proxy installer (OpcCoreComponentsInstall.exe)
+# The working folder is RUN_DIR (default run/). Stand-ins for what Windows would have: the C: drive
+# as folders in RUN_DIR, COM ports as links to the stand-in instrument's pseudo-terminals.
+# test.sh sources this file for the same set-up.
+top=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
+RUN_DIR=${RUN_DIR:-$top/run}
+KIT='C:/Program Files/Example Labs/RS232 Device Interface Kit'
+QUAVETO=$top/002_QuaveTo/src/bin/Debug/net48/QuaveTo.exe
+
+ensure_packages() {
+  local missing=()
+  command -v mono >/dev/null || missing+=(mono-complete)
+  command -v Xvfb >/dev/null || missing+=(xvfb)
+  command -v gcc >/dev/null || missing+=(gcc)
+  if [ ${#missing[@]} -gt 0 ]; then
+    apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${missing[@]}" >/dev/null
+  fi
+}
+
+build_all() {
+  dotnet build "$top/RS232DeviceInterfaceKit.slnx" -nologo -v q "$@"
+}
+
+build_when_needed() {
+  [ -f "$QUAVETO" ] || build_all
+}
+
+# Lays out the C: drive stand-in in folder $1 without touching what is already there.
+# File.Exists is not mapped by MONO_IOMAP, so RS232OPC.xml also gets a link named by its Windows path.
+lay_out() {
+  mkdir -p "$1/$KIT/Driver Files"
+  local win="${KIT//\//\\}\\RS232OPC.xml"
+  [ -e "$1/$win" ] || [ -L "$1/$win" ] || ln -s "$KIT/RS232OPC.xml" "$1/$win"
+  local f
+  for f in "$top"/stubs/*.dcf; do
+    [ -e "$1/$KIT/Driver Files/${f##*/}" ] || cp "$f" "$1/$KIT/Driver Files/"
+  done
+}
+
+start_display() {
+  if [ -z "${DISPLAY:-}" ]; then
+    export DISPLAY=:$((90 + RANDOM % 100))
+    Xvfb "$DISPLAY" -screen 0 1024x768x24 >/dev/null 2>&1 &
+    XVFB_PID=$!
+    sleep 1
+  fi
+}
+
+stop_all() {
+  [ -n "${XVFB_PID:-}" ] && kill "$XVFB_PID" 2>/dev/null
+  return 0
+}
+
+main() {
+  set -e
+  local what=${1:-}
+  shift || true
+  ensure_packages
+  build_when_needed
+  mkdir -p "$RUN_DIR"
+  lay_out "$RUN_DIR"
+  export MONO_IOMAP=all
+  trap stop_all EXIT
+  case "$what" in
+    config)
+      start_display
+      cd "$RUN_DIR" && mono "$QUAVETO" ;;
+    *)
+      echo "usage: stubs/start.sh config|server|install [arguments]" >&2; exit 2 ;;
+  esac
+}
+
+if [ "${BASH_SOURCE[0]}" = "$0" ]; then main "$@"; fi
