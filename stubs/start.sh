@@ -10,11 +10,14 @@ top=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 RUN_DIR=${RUN_DIR:-$top/run}
 KIT='C:/Program Files/Example Labs/RS232 Device Interface Kit'
 QUAVETO=$top/002_QuaveTo/src/bin/Debug/net48/QuaveTo.exe
+INSTRUMENT=$top/stubs/SerialDevice/bin/Debug/net48/SerialDevice.exe
+PTYSHIM=$top/stubs/bin/ptyshim.so
 
 ensure_packages() {
   local missing=()
   command -v mono >/dev/null || missing+=(mono-complete)
   command -v Xvfb >/dev/null || missing+=(xvfb)
+  command -v matchbox-window-manager >/dev/null || missing+=(matchbox-window-manager)
   command -v gcc >/dev/null || missing+=(gcc)
   if [ ${#missing[@]} -gt 0 ]; then
     apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${missing[@]}" >/dev/null
@@ -41,16 +44,34 @@ lay_out() {
   done
 }
 
+# The modem-line shim for Mono's SerialPort on a pseudo-terminal, built here and never committed.
+build_shim() {
+  mkdir -p "$top/stubs/bin"
+  [ "$PTYSHIM" -nt "$top/stubs/ptyshim.c" ] || gcc -shared -fPIC -O2 -o "$PTYSHIM" "$top/stubs/ptyshim.c" -ldl
+  export LD_PRELOAD=$PTYSHIM
+}
+
+# The stand-in instrument on COM1 to COM8 in folder $1.
+start_instrument() {
+  (cd "$1" && exec mono "$INSTRUMENT" COM1 COM2 COM3 COM4 COM5 COM6 COM7 COM8) &
+  INSTRUMENT_PID=$!
+  sleep 1
+}
+
+# A virtual screen when there is none, with a window manager: the forms' Activated events, which
+# start their timers, come from it.
 start_display() {
   if [ -z "${DISPLAY:-}" ]; then
     export DISPLAY=:$((90 + RANDOM % 100))
     Xvfb "$DISPLAY" -screen 0 1024x768x24 >/dev/null 2>&1 &
     XVFB_PID=$!
     sleep 1
+    matchbox-window-manager >/dev/null 2>&1 &
   fi
 }
 
 stop_all() {
+  [ -n "${INSTRUMENT_PID:-}" ] && kill "$INSTRUMENT_PID" 2>/dev/null && wait "$INSTRUMENT_PID"
   [ -n "${XVFB_PID:-}" ] && kill "$XVFB_PID" 2>/dev/null
   return 0
 }
@@ -63,12 +84,14 @@ main() {
   build_when_needed
   mkdir -p "$RUN_DIR"
   lay_out "$RUN_DIR"
+  build_shim
   export MONO_IOMAP=all
   trap stop_all EXIT
   case "$what" in
     config)
       start_display
-      cd "$RUN_DIR" && mono "$QUAVETO" ;;
+      start_instrument "$RUN_DIR"
+      (cd "$RUN_DIR" && mono "$QUAVETO") ;;
     *)
       echo "usage: stubs/start.sh config|server|install [arguments]" >&2; exit 2 ;;
   esac

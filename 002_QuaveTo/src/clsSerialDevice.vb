@@ -205,13 +205,14 @@ Public Class clsSerialDevice
         End Set
     End Property
     ''' <summary>
-    ''' Decided from CmdString and ReqString only; with neither set the result is WRITEABLE.
+    ''' Decided from the request and the command: CmdString and ReqString, or for Modbus CmdAddress
+    ''' and ReqAddress; with neither set the result is WRITEABLE.
     ''' </summary>
     Public ReadOnly Property OPCAccess() As OPCAccess
         Get
-            If msCmdStr <> "" And msReqStr <> "" Then
+            If msCmdStr & msCmdAddr <> "" And msReqStr & msReqAddr <> "" Then
                 Return QuaveTo.OPCAccess.READWRITEABLE
-            ElseIf msReqStr <> "" Then
+            ElseIf msReqStr & msReqAddr <> "" Then
                 Return QuaveTo.OPCAccess.READABLE
             Else
                 Return QuaveTo.OPCAccess.WRITEABLE
@@ -822,7 +823,6 @@ Public Class clsSerialDevice
                                 ' as one failure. Read can return fewer bytes than asked for, and
                                 ' unfilled positions of baInput stay 0.
                                 If IsNumeric(msRcvLength) Then
-                                    moRS232.ReceivedBytesThreshold = msRcvLength
                                     ' Example: msRcvLength "9" allocates indices 0..8.
                                     ReDim baInput(CInt(msRcvLength - 1))
                                     moRS232.Read(baInput, 0, CInt(msRcvLength))
@@ -831,7 +831,6 @@ Public Class clsSerialDevice
                                     Sleep(miTimeout)
                                     ' Without a fixed length the whole timeout is waited out, and
                                     ' whatever has arrived is taken as the reply.
-                                    moRS232.ReceivedBytesThreshold = 255
                                     sInput = moRS232.ReadExisting()
                                     If Len(sInput) > 0 Then
                                         ReDim baInput(Len(sInput) - 1)
@@ -940,13 +939,11 @@ Public Class clsSerialDevice
                                 Sleep(100) 'Give time for last characters to send
 
                                 If IsNumeric(msSPRcvLength) Then
-                                    moRS232.ReceivedBytesThreshold = msSPRcvLength
                                     ReDim baInput(CInt(msSPRcvLength - 1))
                                     moRS232.Read(baInput, 0, CInt(msSPRcvLength))
                                 Else
                                     'Read the response (if any)
                                     Sleep(miSPTimeout)
-                                    moRS232.ReceivedBytesThreshold = 255
                                     sInput = moRS232.ReadExisting()
                                     If Len(sInput) > 0 Then
                                         ReDim baInput(Len(sInput) - 1)
@@ -2107,9 +2104,9 @@ Public Class clsSerialDevice
     Private Sub EmptyReceiveBuffer(ByVal objPort As SerialPort)
         Dim sInBuf As String
         Try
-            Do
+            Do While objPort.BytesToRead > 0
                 sInBuf = objPort.ReadExisting
-            Loop Until sInBuf = ""
+            Loop
         Catch Ex As Exception
             MsgBox("Empty Receive Buffer " & Ex.ToString)
         End Try
