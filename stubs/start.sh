@@ -10,6 +10,7 @@ top=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 RUN_DIR=${RUN_DIR:-$top/run}
 KIT='C:/Program Files/Example Labs/RS232 Device Interface Kit'
 QUAVETO=$top/002_QuaveTo/src/bin/Debug/net48/QuaveTo.exe
+DANSRV=$top/001_DANSrv/src/bin/Debug/net48/DANSrv.exe
 INSTRUMENT=$top/stubs/SerialDevice/bin/Debug/net48/SerialDevice.exe
 PTYSHIM=$top/stubs/bin/ptyshim.so
 
@@ -29,7 +30,7 @@ build_all() {
 }
 
 build_when_needed() {
-  [ -f "$QUAVETO" ] || build_all
+  [ -f "$QUAVETO" ] && [ -f "$DANSRV" ] || build_all
 }
 
 # Lays out the C: drive stand-in in folder $1 without touching what is already there.
@@ -92,6 +93,11 @@ main() {
       start_display
       start_instrument "$RUN_DIR"
       (cd "$RUN_DIR" && mono "$QUAVETO") ;;
+    server)
+      [ -e "$RUN_DIR/$KIT/RS232OPC.xml" ] || cp "$top/stubs/RS232OPC.xml" "$RUN_DIR/$KIT/"
+      start_display
+      start_instrument "$RUN_DIR"
+      (cd "$RUN_DIR" && mono "$DANSRV" "$@") ;;
     *)
       echo "usage: stubs/start.sh config|server|install [arguments]" >&2; exit 2 ;;
   esac

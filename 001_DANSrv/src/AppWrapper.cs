@@ -108,9 +108,9 @@ public class AppWrapper
 	    {
 			retVal = (int)m_drv.BrowseGetFullItemID(new string(szItemDataID), new string(Module1.asn(currentBranch)), ref returnString);
 	    }
-	    // Allocated with StringToHGlobalAuto and handed out through szItemID. Nothing here frees
-	    // it, so the native caller owns the block.
-	    returnVal = Marshal.StringToHGlobalAuto(returnString);
+	    // Allocated with StringToHGlobalUni, wide characters as char* reads them, and handed out
+	    // through szItemID. Nothing here frees it, so the native caller owns the block.
+	    returnVal = Marshal.StringToHGlobalUni(returnString);
 	    *(szItemID) = (char*)returnVal.ToPointer();
 	    return retVal;
 	}
@@ -134,7 +134,7 @@ partial class AppCallback
 	public unsafe void mShutDownRequest(string reason)
 	{
 		//cannot pass in a managed string to unmanaged code
-		Module1.ShutdownServer((char*)((System.IntPtr)System.Runtime.InteropServices.Marshal.StringToHGlobalAuto(reason)).ToPointer(), true);
+		Module1.ShutdownServer((char*)((System.IntPtr)System.Runtime.InteropServices.Marshal.StringToHGlobalUni(reason)).ToPointer(), true);
 	}
 
 	
