@@ -7,6 +7,7 @@ source stubs/start.sh
 ensure_packages
 if ! build_all; then echo "0 passed, 1 failed"; exit 1; fi
 build_shim
+install_regsvr32
 start_display
 trap stop_all EXIT
 export MONO_IOMAP=all

@@ -11,6 +11,8 @@ RUN_DIR=${RUN_DIR:-$top/run}
 KIT='C:/Program Files/Example Labs/RS232 Device Interface Kit'
 QUAVETO=$top/002_QuaveTo/src/bin/Debug/net48/QuaveTo.exe
 DANSRV=$top/001_DANSrv/src/bin/Debug/net48/DANSrv.exe
+INSTALLER=$top/003_OpcCoreComponentsInstall/src/bin/Debug/net48/OpcCoreComponentsInstall.exe
+REGSVR32=$top/stubs/regsvr32/bin/Debug/net48/regsvr32.exe
 INSTRUMENT=$top/stubs/SerialDevice/bin/Debug/net48/SerialDevice.exe
 PTYSHIM=$top/stubs/bin/ptyshim.so
 
@@ -30,7 +32,10 @@ build_all() {
 }
 
 build_when_needed() {
-  [ -f "$QUAVETO" ] && [ -f "$DANSRV" ] || build_all
+  local exe
+  for exe in "$QUAVETO" "$DANSRV" "$INSTALLER" "$REGSVR32" "$INSTRUMENT"; do
+    [ -f "$exe" ] || { build_all; return; }
+  done
 }
 
 # Lays out the C: drive stand-in in folder $1 without touching what is already there.
@@ -43,6 +48,11 @@ lay_out() {
   for f in "$top"/stubs/*.dcf; do
     [ -e "$1/$KIT/Driver Files/${f##*/}" ] || cp "$f" "$1/$KIT/Driver Files/"
   done
+}
+
+# The stand-in regsvr32 where Mono looks for c:\Windows\system32\regsvr32.exe.
+install_regsvr32() {
+  mkdir -p /Windows/system32 && cp "$REGSVR32" /Windows/system32/regsvr32.exe
 }
 
 # The modem-line shim for Mono's SerialPort on a pseudo-terminal, built here and never committed.
@@ -98,6 +108,9 @@ main() {
       start_display
       start_instrument "$RUN_DIR"
       (cd "$RUN_DIR" && mono "$DANSRV" "$@") ;;
+    install)
+      install_regsvr32
+      (cd "$RUN_DIR" && mono "$INSTALLER" "$@") ;;
     *)
       echo "usage: stubs/start.sh config|server|install [arguments]" >&2; exit 2 ;;
   esac
