@@ -31,7 +31,7 @@ public class AppWrapperTests
 	}
 
 	[Fact]
-	public unsafe void GetPropertyValueWritesTheUnitsIntoTheCallersVariant()
+	public unsafe void GetPropertyValueWritesTheUnitsIntoTheCallersVariantAndNothingElse()
 	{
 		using (new ServerRun())
 		{
@@ -41,6 +41,7 @@ public class AppWrapperTests
 
 			var untouched = new tagVARIANT { vt = 3, data1 = (IntPtr)1234 };
 			Assert.Equal(OPCResults.OPC_E_INVALIDPID, AppWrapper.mciGetPropertyValue(3, 5555, &untouched));
+			Assert.Equal(OPCResults.S_FALSE, AppWrapper.mciGetPropertyValue(5, (uint)OPCPROPERTIES.OPC_PROP_EU, &untouched));
 			Assert.Equal(3, untouched.vt);
 			Assert.Equal((IntPtr)1234, untouched.data1);
 		}
