@@ -1,14 +1,15 @@
 // Stand-in for the OPC DA server's native core, which is not part of this kit and is not rebuilt
-// here: the native types and the parts of Module1 and AppCallback that lived in it, declared so that
-// AppWrapper and Module1 build, with bodies only for what a run of the plug-in reaches.
+// here: the native types and the parts of Module1 that lived in it (AppCallback.cs holds
+// AppCallback's), declared so that AppWrapper and Module1 build, with bodies only for what a run of
+// the plug-in reaches, and a Main that starts the plug-in as the server does.
 using System;
 using System.Globalization;
 using System.Linq;
-using System.Windows.Forms;
-using QuaveTo;
 using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using System.Security;
+using System.Windows.Forms;
+using QuaveTo;
 
 namespace DANSrv;
 
