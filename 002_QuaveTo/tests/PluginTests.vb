@@ -56,8 +56,6 @@ Public Class PluginTests
         End Sub
     End Class
 
-    Private Shared ReadOnly Good As Func(Of Single, Short, Boolean) = Function(v, q) q = OPCQuality.GOOD
-
     <Fact>
     Public Sub CreatesTheItemsOfEachLoopAndPushesTheirValues()
         Using kit As New KitFolder(True), host As New Host
@@ -68,7 +66,7 @@ Public Class PluginTests
             Dim before As Integer = host.Pushed(0).Count
             Threading.Thread.Sleep(3000)
             Assert.InRange(host.Pushed(0).Count - before, 2, 4)
-            Assert.InRange(host.WaitFor(0, Good), 20.0!, 25.0!)
+            Assert.InRange(host.WaitFor(0, Function(v, q) q = OPCQuality.GOOD), 20.0!, 25.0!)
             Assert.All(host.Pushed(0), Sub(p) Assert.Equal(CShort(OPCQuality.GOOD), p.Value))
             Assert.Empty(host.Pushed(2))
         End Using
