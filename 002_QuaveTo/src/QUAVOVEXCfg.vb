@@ -64,9 +64,9 @@ Module QUAVOVEXCfg
             Return
         End If
 
+        ' declare stream object
+        Dim xmr As Xml.XmlTextReader = Nothing
         Try
-            ' declare stream object
-            Dim xmr As Xml.XmlTextReader
             ' Create new XML stream object
             xmr = New Xml.XmlTextReader(FileName)
             ' Do not resolve external resources
@@ -92,6 +92,7 @@ Module QUAVOVEXCfg
                                 ElseIf xmr(0) = "version" Then
                                     ' Get version from attributes - append date
                                     s = xmr(1) & "  " & s
+                                    ConfigFileVersion = s
                                 End If
                             ElseIf Ver = "DEVICELIST" Then
                                 ' Find which section of the list node we are in
@@ -170,6 +171,7 @@ Module QUAVOVEXCfg
 
         Catch
             ' Cover open file errors
+            If xmr IsNot Nothing Then xmr.Close()
         End Try
 
         ' Null check to handle missing devices in XML file

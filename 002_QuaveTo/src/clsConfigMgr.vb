@@ -105,7 +105,7 @@ Public Class clsConfigMgr
       iStart = InStr(sFile, "Protocol=")
       ' "Protocol=" is 9 characters, so dropping iStart + 8 characters removes everything up to
       ' and including the "=", e.g. iStart = 1 drops 9.
-      If iStart > 1 Then
+      If iStart > 0 Then
         'jump to the end of the protocol tag
         sFile = Right(sFile, Len(sFile) - (iStart + 8))
 

@@ -63,7 +63,7 @@ Public Class clsQUAVOVEXGenAdapter
 
       'check for no devices defined
       If iCount = 0 Then
-        Return False
+        Return -2147467259 'E_FAIL
       End If
 
       'create the configuration request object

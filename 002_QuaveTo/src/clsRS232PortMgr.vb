@@ -12,7 +12,7 @@ Public Class clsRS232PortMgr
   Private Class mPort
 
     Private moRS232 As IO.Ports.SerialPort
-    Private mMutex As Mutex
+    Friend mMutex As Mutex
     Private mClientCount As Integer = 0
 
     Public Sub New()
@@ -135,6 +135,7 @@ Public Class clsRS232PortMgr
     If myPort.ClientCount <= 0 Then
       myPort.objRS232.Close()
       myPort.objRS232 = Nothing
+      myPort.mMutex.Close()
       colPorts.Remove(PortNum)
     End If
 

@@ -106,10 +106,10 @@ Public Class clsSerialDevice
     ''' pass the first element of a two-element UInt16 array together with a length of 4.
     ''' </summary>
     Private Declare Sub CpySngToInt Lib "kernel32" Alias "RtlMoveMemory" _
-        (ByRef Destination As UInt16, ByRef Source As Single, ByVal Length As Long)
+        (ByRef Destination As UInt16, ByRef Source As Single, ByVal Length As IntPtr)
 
     Private Declare Sub CpyIntToSng Lib "kernel32" Alias "RtlMoveMemory" _
-        (ByRef Destination As Single, ByRef Source As UInt16, ByVal Length As Long)
+        (ByRef Destination As Single, ByRef Source As UInt16, ByVal Length As IntPtr)
 
     ''' <summary>
     ''' The value is stored as received. For IntDecimalPos 1..4 it is divided by 10 to that power on
@@ -369,9 +369,7 @@ Public Class clsSerialDevice
                 ' key.
                 msParam = ExtractParamValue(msLine, "CommSettings=")
                 If msParam <> "" Then msCommSettings = msParam
-                ' This block runs for every line of [Comm Parameters], and a line without
-                ' CharSpace= sets 20. A CharSpace value therefore only takes effect when it is on
-                ' the last line of the section.
+                ' A CharSpace= line without a value sets 20, the default.
                 msParam = ExtractParamValue(msLine, "CharSpace=")
                 If msParam <> "" Then
                     If IsNumeric(msParam) Then
@@ -389,7 +387,7 @@ Public Class clsSerialDevice
                     Else
                         miCharSpace = 20
                     End If
-                Else
+                ElseIf InStr(msLine, "CharSpace=") > 0 Then
                     miCharSpace = 20
                 End If
                 miPos = InStr(msParseComm, vbCr)
@@ -820,12 +818,15 @@ Public Class clsSerialDevice
                                 ' For Modbus this branch is always taken, since BuildModbusRequest
                                 ' sets msRcvLength to 7 or 9. A silent device makes Read throw a
                                 ' TimeoutException, which the Catch at the end of the pass counts
-                                ' as one failure. Read can return fewer bytes than asked for, and
-                                ' unfilled positions of baInput stay 0.
+                                ' as one failure. Read returns what has arrived, so it is called
+                                ' until the whole length is in.
                                 If IsNumeric(msRcvLength) Then
                                     ' Example: msRcvLength "9" allocates indices 0..8.
                                     ReDim baInput(CInt(msRcvLength - 1))
-                                    moRS232.Read(baInput, 0, CInt(msRcvLength))
+                                    iCount = 0
+                                    Do While iCount < CInt(msRcvLength)
+                                        iCount += moRS232.Read(baInput, iCount, CInt(msRcvLength) - iCount)
+                                    Loop
                                 Else
                                     'Read the response (if any)
                                     Sleep(miTimeout)
@@ -940,7 +941,10 @@ Public Class clsSerialDevice
 
                                 If IsNumeric(msSPRcvLength) Then
                                     ReDim baInput(CInt(msSPRcvLength - 1))
-                                    moRS232.Read(baInput, 0, CInt(msSPRcvLength))
+                                    iCount = 0
+                                    Do While iCount < CInt(msSPRcvLength)
+                                        iCount += moRS232.Read(baInput, iCount, CInt(msSPRcvLength) - iCount)
+                                    Loop
                                 Else
                                     'Read the response (if any)
                                     Sleep(miSPTimeout)
@@ -1166,7 +1170,7 @@ Public Class clsSerialDevice
 
         If Left(msRcvStart, 1) = """" Then
             iValue = Asc(Mid(msRcvStart, 2, 1))
-            iStPos = FindStartPos(Resp, iValue)
+            iStPos = FindStartPos(Resp, iValue, msRcvStartCnt)
             ' Failures here add to miRetries without the cap of 5 used in the poll loop.
             If iStPos = -1 Then  'Start character not in buffer, do something with miRetries
                 miRetries = miRetries + 1
@@ -1174,21 +1178,21 @@ Public Class clsSerialDevice
             End If
         ElseIf msRcvStart = "CR" Then
             iValue = &HD
-            iStPos = FindStartPos(Resp, iValue)
+            iStPos = FindStartPos(Resp, iValue, msRcvStartCnt)
             If iStPos = -1 Then  'Start character not in buffer, do something with miRetries
                 miRetries = miRetries + 1
                 Return
             End If
         ElseIf msRcvStart = "LF" Then
             iValue = &HA
-            iStPos = FindStartPos(Resp, iValue)
+            iStPos = FindStartPos(Resp, iValue, msRcvStartCnt)
             If iStPos = -1 Then  'Start character not in buffer, do something with miRetries
                 miRetries = miRetries + 1
                 Return
             End If
         ElseIf msRcvStart = "TAB" Then
             iValue = &H9
-            iStPos = FindStartPos(Resp, iValue)
+            iStPos = FindStartPos(Resp, iValue, msRcvStartCnt)
             If iStPos = -1 Then  'Start character not in buffer, do something with miRetries
                 miRetries = miRetries + 1
                 Return
@@ -1296,29 +1300,28 @@ Public Class clsSerialDevice
 
         If Left(msSPRcvStart, 1) = """" Then
             iValue = Asc(Mid(msSPRcvStart, 2, 1))
-            ' FindStartPos takes its occurrence count from RcvStartCnt, also for setpoint replies.
-            iStPos = FindStartPos(Resp, iValue)
+            iStPos = FindStartPos(Resp, iValue, msSPRcvStartCnt)
             If iStPos = -1 Then  'Start character not in buffer, do something with miRetries
                 miRetries = miRetries + 1
                 Return
             End If
         ElseIf msSPRcvStart = "CR" Then
             iValue = &HD
-            iStPos = FindStartPos(Resp, iValue)
+            iStPos = FindStartPos(Resp, iValue, msSPRcvStartCnt)
             If iStPos = -1 Then  'Start character not in buffer, do something with miRetries
                 miRetries = miRetries + 1
                 Return
             End If
         ElseIf msSPRcvStart = "LF" Then
             iValue = &HA
-            iStPos = FindStartPos(Resp, iValue)
+            iStPos = FindStartPos(Resp, iValue, msSPRcvStartCnt)
             If iStPos = -1 Then  'Start character not in buffer, do something with miRetries
                 miRetries = miRetries + 1
                 Return
             End If
         ElseIf msSPRcvStart = "TAB" Then
             iValue = &H9
-            iStPos = FindStartPos(Resp, iValue)
+            iStPos = FindStartPos(Resp, iValue, msSPRcvStartCnt)
             If iStPos = -1 Then  'Start character not in buffer, do something with miRetries
                 miRetries = miRetries + 1
                 Return
@@ -1407,17 +1410,17 @@ Public Class clsSerialDevice
     End Sub
 
     ''' <summary>
-    ''' Returns the index of the nth occurrence of Value, with n taken from RcvStartCnt and raised
-    ''' to at least 1. Returns -1 when there are fewer occurrences or no reply. Example: n=2 in
-    ''' "a,b,c" for "," gives 3.
+    ''' Returns the index of the nth occurrence of Value, with n taken from StartCnt (RcvStartCnt or
+    ''' RdSPRecStartCnt) and raised to at least 1. Returns -1 when there are fewer occurrences or no
+    ''' reply. Example: n=2 in "a,b,c" for "," gives 3.
     ''' </summary>
-    Private Function FindStartPos(ByVal Resp() As Byte, ByVal Value As Integer) As Integer
+    Private Function FindStartPos(ByVal Resp() As Byte, ByVal Value As Integer, ByVal StartCnt As String) As Integer
         Dim iMatchCount As Integer
         Dim i As Integer
         Dim iRetVal As Integer = -1
         If Resp Is Nothing Then Return iRetVal
-        If IsNumeric(msRcvStartCnt) Then 'Search for the nth occurence of start character
-            iMatchCount = msRcvStartCnt
+        If IsNumeric(StartCnt) Then 'Search for the nth occurence of start character
+            iMatchCount = StartCnt
             If iMatchCount < 1 Then
                 iMatchCount = 1
             End If
@@ -1781,8 +1784,8 @@ Public Class clsSerialDevice
             ' Converting to Integer rounds, with ties going to even, so 12.5 becomes 12. Example
             ' for LONG: 70000 gives usValch(1)=1, usValch(0)=4464 and data bytes 00 01 11 70.
             iLongValue = mfCmdValue
-            usValch(0) = iLongValue Mod 65536
-            usValch(1) = iLongValue \ 65536
+            usValch(0) = iLongValue And &HFFFF
+            usValch(1) = (iLongValue >> 16) And &HFFFF
         Else
             intWords = 1
             iLongValue = mfCmdValue
@@ -1999,7 +2002,7 @@ Public Class clsSerialDevice
             CpyIntToSng(fTempFloat, usResp(0), 4)
             mfReadValue = fTempFloat
         Else
-            intTempInteger = Convert.ToInt32(usResp(1)) * 65536
+            intTempInteger = Convert.ToInt32(usResp(1)) << 16
             intTempInteger += Convert.ToInt32(usResp(0))
             mfReadValue = intTempInteger
             If UCase(msReqDataType) = "INTEGER" Then
@@ -2074,7 +2077,7 @@ Public Class clsSerialDevice
             CpyIntToSng(fTempFloat, usResp(0), 4)
             mfSPValue = fTempFloat
         Else
-            intTempInteger = Convert.ToInt32(usResp(1)) * 65536
+            intTempInteger = Convert.ToInt32(usResp(1)) << 16
             intTempInteger += Convert.ToInt32(usResp(0))
             mfSPValue = intTempInteger
             If UCase(msCmdDataType) = "INTEGER" Then

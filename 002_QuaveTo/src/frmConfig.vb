@@ -356,8 +356,7 @@ Public Class frmConfig
                               ByVal e As System.EventArgs) Handles btnSave.Click
 
         'If the config has changed then write it to disk.
-        If QUAVOVEXCfg.bDirty Then
-            WriteXMLFile(QUAVOVEXCfg.RS232CFGFILE)
+        If QUAVOVEXCfg.bDirty AndAlso WriteXMLFile(QUAVOVEXCfg.RS232CFGFILE) Then
             QUAVOVEXCfg.bDirty = False
             btnSave.Enabled = False
         End If
@@ -507,7 +506,7 @@ Public Class frmConfig
 
     'Writes out the contents of the memory image of the device configuration to
     'an .XML file.
-    Private Sub WriteXMLFile(ByVal FileName As String)
+    Private Function WriteXMLFile(ByVal FileName As String) As Boolean
 
         Dim path As String
         Dim ppos As Integer
@@ -533,9 +532,10 @@ Public Class frmConfig
         Try
             writer = New XmlTextWriter(FileName, System.Text.Encoding.UTF8)
         Catch ex As Exception
-            ' If the file cannot be opened, the exception text is shown and nothing is written.
+            ' If the file cannot be opened, the exception text is shown, nothing is written and
+            ' False is returned.
             MsgBox(ex.ToString)
-            Exit Sub
+            Return False
         End Try
 
         'Begin writing records to the xml file
@@ -561,7 +561,8 @@ Public Class frmConfig
         writer.WriteEndElement()
         writer.WriteEndDocument()
         writer.Close()
-    End Sub
+        Return True
+    End Function
 
     'Utility function used to write a key/value pair to the xml stream.
     Private Sub AddXMLItem(ByVal writer As XmlTextWriter, _
@@ -718,10 +719,10 @@ Public Class frmConfig
                 End If
 
                 ' SendFlag is cleared at the first configured device that has a port, so the
-                ' command goes to that device only. CSng throws if the text is not numeric.
+                ' command goes to that device only. Text that is not numeric is not sent.
                 If SendFlag = True Then
                     SendFlag = False
-                    SerDev(i).SendCmd(CSng(txtSend.Text))
+                    If IsNumeric(txtSend.Text) Then SerDev(i).SendCmd(CSng(txtSend.Text))
 
                 End If
 
@@ -743,11 +744,12 @@ Public Class frmConfig
         If QUAVOVEXCfg.bDirty Then
             msg = "Changes have been made to the configuration - do you wish to save them?"
             result = MsgBox(msg, MsgBoxStyle.YesNoCancel, "Close Server Setup")
-            ' Cancel aborts the close. No closes without writing the file.
+            ' Cancel, or Yes with a file that cannot be written, aborts the close. No closes without
+            ' writing the file.
             If result = vbCancel Then
                 Return True
-            ElseIf result = vbYes Then
-                WriteXMLFile(QUAVOVEXCfg.RS232CFGFILE)
+            ElseIf result = vbYes AndAlso Not WriteXMLFile(QUAVOVEXCfg.RS232CFGFILE) Then
+                Return True
             End If
         End If
 

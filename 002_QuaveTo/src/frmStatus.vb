@@ -58,6 +58,7 @@ Public NotInheritable Class frmStatus
                 ' it shown.
                 Me.TrayIcon.Visible = True
                 Me.TrayIcon.Visible = False
+                Me.TrayIcon.Dispose()
                 ' With the reference cleared, any later call passes the check above and does
                 ' nothing.
                 TrayIcon = Nothing

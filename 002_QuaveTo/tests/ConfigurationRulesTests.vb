@@ -24,8 +24,9 @@ Public Class ConfigurationRulesTests
     <Fact>
     Public Sub DriverFilesAreListedAndTheirParametersFilteredInFileOrder()
         Using kit As New KitFolder
+            ' The protocol tag may open the file.
             File.WriteAllText(Path.Combine(kit.DriverFolder, "Mixed.dcf"), String.Join(vbCrLf, {
-                "[Driver]", "Protocol=ASCII", "[Param0]", "Name=ReadOnly", "ReqString=""A?""", "[Param1]", "Name=WriteOnly", "CmdString=""B=""",
+                "Protocol=ASCII", "[Driver]", "[Param0]", "Name=ReadOnly", "ReqString=""A?""", "[Param1]", "Name=WriteOnly", "CmdString=""B=""",
                 "[Param2]", "Name=Both", "ReqString=""C?""", "CmdString=""C=""", "[Param3]", "Name=Empty", "ReqString=", ""}))
             File.WriteAllText(Path.Combine(kit.DriverFolder, "Other.dcf"), "[Driver]" & vbCrLf & "Protocol=Profibus" & vbCrLf)
             Dim manager As New clsConfigMgr With {.SerialDriverPath = QUAVOVEXCfg.RS232CFGPATH}
@@ -37,6 +38,19 @@ Public Class ConfigurationRulesTests
             Assert.Null(manager.GetParamList("Other.dcf", 0))
             Assert.Equal("SI-MODBUS", manager.GetDriverID("StandInModbus.dcf"))
             Assert.Equal("", manager.GetDriverID("Mixed.dcf"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ASetpointReplyIsReadFromItsOwnOccurrenceOfTheStartCharacter()
+        Using kit As New KitFolder(True)
+            File.WriteAllText(Path.Combine(kit.DriverFolder, "Pair.dcf"), String.Join(vbCrLf, {
+                "[Comm Parameters]", "CommSettings=9600,8,1,N", "[Driver]", "Protocol=ASCII", "[Param0]", "Name=Pair",
+                "RcvStart="",", "RdSPRecStart="",", "RdSPRecStartCnt=2", "RdSPStOffset=1", "UpdateInterval=1", ""}))
+            Dim device As New clsSerialDevice(QUAVOVEXCfg.RS232CFGPATH & "Pair.dcf", 0, 8, New clsRS232PortMgr)
+            device.CloseDevice()
+            GetType(clsSerialDevice).GetMethod("ProcessSPResponseString", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(device, {Text.Encoding.ASCII.GetBytes("T,22.5,30.5")})
+            Assert.Equal(30.5!, device.SP)
         End Using
     End Sub
 End Class

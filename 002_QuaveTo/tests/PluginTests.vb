@@ -105,15 +105,25 @@ Public Class PluginTests
     Public Sub ModbusReadsAndWritesIntegersAndFloats()
         Using kit As New KitFolder(True)
             kit.AddLoop(3, "Pump", "COM5", "StandInModbus.dcf", "SI-MODBUS", 0, "rpm")
+            ' Dose reads and writes registers 4-5 as a LONG; Slow's port runs at 300 baud, so an
+            ' answer takes longer than the wait after the request.
+            Dim modbus As String = IO.Path.Combine(kit.DriverFolder, "StandInModbus.dcf")
+            IO.File.AppendAllText(modbus, String.Join(vbCrLf, {"[Param2]", "Name=Dose", "ReqAddress=4", "ReqDataType=LONG", "CmdAddress=4", "CmdDataType=LONG", "Timeout=300", "UpdateInterval=1", ""}))
+            IO.File.WriteAllText(IO.Path.Combine(kit.DriverFolder, "Slow.dcf"), IO.File.ReadAllText(modbus).Replace("9600", "300"))
+            kit.AddLoop(4, "Dose", "COM6", "StandInModbus.dcf", "SI-MODBUS", 2, "ml")
+            kit.AddLoop(5, "Slow", "COM7", "Slow.dcf", "SI-MODBUS", 1, "l/min")
             Using host As New Host
-                Assert.Equal({"6 Pump.PV 1", "7 Pump.SP 3", "8 Pump.Units 1"}, host.Added.Skip(6))
+                Assert.Equal({"6 Pump.PV 1", "7 Pump.SP 3", "8 Pump.Units 1", "9 Dose.PV 1", "10 Dose.SP 3"}, host.Added.Skip(6).Take(5))
                 host.WaitFor(6, Function(v, q) v >= 200.0!)
+                host.WaitFor(12, Function(v, q) v >= 200.0! And q = OPCQuality.GOOD)
                 Dim errors() As Integer = Nothing
-                host.Plugin.WriteItems({New DeviceItemValue With {.Handle = 7, .Value = -40.0!}, New DeviceItemValue With {.Handle = 4, .Value = 12.75!}}, errors)
+                host.Plugin.WriteItems({New DeviceItemValue With {.Handle = 7, .Value = -40.0!}, New DeviceItemValue With {.Handle = 4, .Value = 12.75!}, New DeviceItemValue With {.Handle = 10, .Value = -40.0!}}, errors)
                 host.WaitFor(7, Function(v, q) v = -40.0!)
                 host.WaitFor(4, Function(v, q) v = 12.75!)
                 host.WaitFor(6, Function(v, q) v < 100.0!)
                 host.WaitFor(3, Function(v, q) v < 100.0! And v <> Math.Round(v))
+                host.WaitFor(10, Function(v, q) v = -40.0! And q = OPCQuality.GOOD)
+                host.WaitFor(9, Function(v, q) v = -40.0! And q = OPCQuality.GOOD)
             End Using
         End Using
     End Sub

@@ -6,7 +6,8 @@
 //   Modbus RTU at address 1 (or the one given with -a N): function 3 reads, 6 and 16 write holding
 //   registers 0 = PV and 1 = SP as 16-bit integers, 2-3 = PV and 4-5 = SP as 32-bit floats, high
 //   word first. A frame whose CRC does not check, or for another address, gets no answer.
-// Each PV read moves PV a quarter of the way toward SP. It stops when its parent ends or on
+// Each PV read moves PV a quarter of the way toward SP. Answers leave at the baud rate the program
+// set on the port, ten bit times a byte. It stops when its parent ends or on
 // SIGTERM/SIGINT, and removes its links.
 using System;
 using System.Collections.Generic;
@@ -28,6 +29,7 @@ class Instrument
 	[DllImport("libc")] static extern int tcgetattr(int fd, byte[] termios);
 	[DllImport("libc")] static extern int tcsetattr(int fd, int when, byte[] termios);
 	[DllImport("libc")] static extern void cfmakeraw(byte[] termios);
+	[DllImport("libc")] static extern uint cfgetospeed(byte[] termios);
 	[DllImport("libc")] static extern int poll(int[] fds, UIntPtr count, int timeout);
 	[DllImport("libc")] static extern IntPtr read(int fd, byte[] buffer, UIntPtr count);
 	[DllImport("libc")] static extern IntPtr write(int fd, byte[] buffer, UIntPtr count);
@@ -38,7 +40,9 @@ class Instrument
 	static volatile bool stopping;
 
 	readonly string link;
-	readonly int master;
+	readonly int master, slave;
+	// The baud rates by their termios codes B0 to B38400; faster codes are sent unpaced.
+	static readonly int[] Rates = { 0, 50, 75, 110, 134, 150, 200, 300, 600, 1200, 1800, 2400, 4800, 9600, 19200, 38400 };
 	double pv = 200, sp = 250;
 
 	Instrument(string name)
@@ -49,7 +53,7 @@ class Instrument
 		string slavePath = Marshal.PtrToStringAnsi(ptsname(master));
 		// The instrument keeps the slave side open itself, in raw mode, so the master never reads
 		// end-of-file between the program's transactions.
-		int slave = open(slavePath, O_RDWR | O_NOCTTY);
+		slave = open(slavePath, O_RDWR | O_NOCTTY);
 		var termios = new byte[256];
 		tcgetattr(slave, termios);
 		cfmakeraw(termios);
@@ -99,7 +103,21 @@ class Instrument
 			if (n <= 0) { Thread.Sleep(100); continue; }
 			for (int i = 0; i < n; i++) frame.Add(buffer[i]);
 			byte[] answer = frame[0] >= 0x20 ? Text(frame) : Modbus(frame);
-			if (answer != null) write(master, answer, (UIntPtr)answer.Length);
+			if (answer != null) Send(answer);
+		}
+	}
+
+	void Send(byte[] answer)
+	{
+		var termios = new byte[256];
+		tcgetattr(slave, termios);
+		uint code = cfgetospeed(termios);
+		int rate = code > 0 && code < Rates.Length ? Rates[code] : 0;
+		if (rate == 0) { write(master, answer, (UIntPtr)answer.Length); return; }
+		foreach (byte b in answer)
+		{
+			write(master, new[] { b }, (UIntPtr)1);
+			Thread.Sleep(10000 / rate);
 		}
 	}
 
