@@ -50,9 +50,11 @@ lay_out() {
   done
 }
 
-# The stand-in regsvr32 where Mono looks for c:\Windows\system32\regsvr32.exe.
+# The stand-in regsvr32 where Mono looks for %SystemRoot%\system32\regsvr32.exe, with SystemRoot
+# set as on Windows.
 install_regsvr32() {
   mkdir -p /Windows/system32 && cp "$REGSVR32" /Windows/system32/regsvr32.exe
+  export SystemRoot='c:\Windows'
 }
 
 # The modem-line shim for Mono's SerialPort on a pseudo-terminal, built here and never committed.

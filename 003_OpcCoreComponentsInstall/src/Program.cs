@@ -7,8 +7,8 @@ namespace OpcCoreComponentsInstall
 {
     /// <summary>
     /// Registers or unregisters each proxy DLL found beside this executable by running regsvr32
-    /// once per file, then reports the result. Missing files and launch failures set hasError,
-    /// which makes the program wait for Enter before it exits.
+    /// once per file, then reports the result. Missing files, launch failures and regsvr32 failures
+    /// set hasError, which makes the program wait for Enter before it exits.
     /// </summary>
     class Program
     {
@@ -139,16 +139,23 @@ namespace OpcCoreComponentsInstall
                     {
                         silant_str = " ";
                     }
-                    p.StartInfo.FileName = @"c:\Windows\system32\regsvr32.exe";
+                    p.StartInfo.FileName = Environment.ExpandEnvironmentVariables(@"%SystemRoot%\system32\regsvr32.exe");
                     p.StartInfo.Arguments = cmd + silant_str + "\"" + fileName + "\"";
                     p.StartInfo.CreateNoWindow = true;
-                    // Start only launches regsvr32 and never waits for it, so an install reported
-                    // as done may still be running, and regsvr32's own exit code is never checked
-                    // here.
+                    // regsvr32 is waited for, and a non-zero exit code counts as an error.
                     if (!p.Start())
                     {
                         hasError = true;
                         Console.WriteLine("RegSvr32 not started for: " + fileName);
+                    }
+                    else
+                    {
+                        p.WaitForExit();
+                        if (p.ExitCode != 0)
+                        {
+                            hasError = true;
+                            Console.WriteLine("RegSvr32 failed for: " + fileName);
+                        }
                     }
                 }
                 else
@@ -170,6 +177,10 @@ namespace OpcCoreComponentsInstall
                 {
                     Console.WriteLine("Access denied for " + p.StartInfo.FileName);
                 }
+            }
+            finally
+            {
+                p.Dispose();
             }
         }
     }

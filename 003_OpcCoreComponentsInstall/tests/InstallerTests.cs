@@ -2,15 +2,14 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using System.Threading;
 using Xunit;
 
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
 
 /// <summary>
 /// The installer run as a user runs it: with mono and MONO_IOMAP=all (test.sh sets it), from a
-/// folder of files named like the proxies, against the stand-in regsvr32 that test.sh installs at
-/// /Windows/system32.
+/// folder of files named like the proxies (each starts with MZ, as a DLL does), against the
+/// stand-in regsvr32 that test.sh installs at /Windows/system32.
 /// </summary>
 public sealed class InstallerTests : IDisposable
 {
@@ -22,7 +21,7 @@ public sealed class InstallerTests : IDisposable
 	public InstallerTests()
 	{
 		Directory.CreateDirectory(folder);
-		Shell("touch " + string.Join(" ", All.Select(p => "'" + p + "'")));
+		Shell("printf MZ | tee " + string.Join(" ", All.Select(p => "'" + p + "'")) + " >/dev/null");
 		File.Delete(Registry);
 	}
 
@@ -53,16 +52,8 @@ public sealed class InstallerTests : IDisposable
 		}
 	}
 
-	/// <summary>The installer does not wait for regsvr32, so the registry is read once it has the expected count.</summary>
-	static string[] Registered(int count)
-	{
-		for (DateTime until = DateTime.Now.AddSeconds(20); DateTime.Now < until; Thread.Sleep(100))
-		{
-			string[] lines = File.Exists(Registry) ? File.ReadAllLines(Registry) : new string[0];
-			if (lines.Length == count) { Thread.Sleep(500); return File.ReadAllLines(Registry).OrderBy(l => l).ToArray(); }
-		}
-		throw new TimeoutException(Registry);
-	}
+	/// <summary>The installer waits for each regsvr32, so the registry is complete when it has ended.</summary>
+	static string[] Registered() => File.Exists(Registry) ? File.ReadAllLines(Registry).OrderBy(l => l).ToArray() : new string[0];
 
 	string[] Paths(params string[] proxies) => proxies.Select(p => Path.Combine(folder, p)).OrderBy(l => l).ToArray();
 
@@ -71,23 +62,24 @@ public sealed class InstallerTests : IDisposable
 	{
 		Assert.Equal(8, IntPtr.Size);
 		Assert.Equal("OPC Proxies installed.\n", Run(""));
-		Assert.Equal(Paths(All), Registered(16));
+		Assert.Equal(Paths(All), Registered());
 	}
 
 	[Fact]
-	public void MissingProxiesAreNamedAndTheProgramWaitsForEnter()
+	public void MissingAndRefusedProxiesAreNamedAndTheProgramWaitsForEnter()
 	{
-		Shell(@"rm opcproxy.dll 'X64\opcDxPs.dll'");
+		Shell(@"rm opcproxy.dll 'X64\opcDxPs.dll'; echo text > opc_aeps.dll");
 		using (Process p = Start(""))
 		{
 			Assert.Equal("opcproxy.dll not found.", p.StandardOutput.ReadLine());
+			Assert.Equal("RegSvr32 failed for: opc_aeps.dll", p.StandardOutput.ReadLine());
 			Assert.Equal(@"X64\opcDxPs.dll not found.", p.StandardOutput.ReadLine());
 			Assert.Equal("Press 'Enter' to exit.", p.StandardOutput.ReadLine());
 			Assert.False(p.WaitForExit(1000));
 			p.StandardInput.WriteLine();
 			Assert.True(p.WaitForExit(5000));
 		}
-		Assert.Equal(Paths(All.Where(p => p != "opcproxy.dll" && p != @"X64\opcDxPs.dll").ToArray()), Registered(14));
+		Assert.Equal(Paths(All.Where(p => p != "opcproxy.dll" && p != "opc_aeps.dll" && p != @"X64\opcDxPs.dll").ToArray()), Registered());
 	}
 
 	[Fact]
@@ -96,9 +88,8 @@ public sealed class InstallerTests : IDisposable
 		foreach (string uninstall in new[] { "/Uninstall", "-uninstall", "-REMOVE" })
 		{
 			Run("");
-			Registered(16);
 			Assert.Equal("OPC Proxies removed.\n", Run(uninstall));
-			Assert.Empty(Registered(0));
+			Assert.Empty(Registered());
 		}
 	}
 
@@ -106,7 +97,6 @@ public sealed class InstallerTests : IDisposable
 	public void NonsilentLetsRegsvr32SayWhatItDid()
 	{
 		string[] lines = Run("-nonsilent").Split('\n');
-		Registered(16);
 		Assert.Equal(Paths(All).Select(p => "Registered " + p), lines.Where(l => l.StartsWith("Registered ")).OrderBy(l => l));
 		Assert.Contains("OPC Proxies installed.", lines);
 	}
