@@ -13,7 +13,7 @@ public class AppWrapper
 	//post creation code to initiate plugin
 	public static unsafe void mciInit()
 	{
-		if(!(m_drv != null)) m_drv = new AppPlugin();
+		if(m_drv == null) m_drv = new AppPlugin();
     }
 	
 	
@@ -71,8 +71,7 @@ public class AppWrapper
     	retVal = m_drv.GetPropertyValue((int)ItemHandle, (int)PropID, ref outValue);
 		
 		if (retVal >= 0 && outValue != null) {
-			IntPtr tmp_vt = new IntPtr(Value);
-			System.Runtime.InteropServices.Marshal.GetNativeVariantForObject(outValue, tmp_vt);
+			Marshal.GetNativeVariantForObject(outValue, (IntPtr)Value);
 			switch(PropID)
 			{	
 				case 1:
@@ -94,24 +93,22 @@ public class AppWrapper
 		//not handling the case where the current branch is null. This should not happen at this point.
 		//Turns out it happens at exit, so taking care of it.
 	    int retVal;
-	    IntPtr returnVal;
 	    string returnString = null;
 	    
 	    
 	    // The current branch is null at exit, so an empty branch string is passed to the plugin
 	    // instead.
-	    if(Module1.asm(currentBranch))
+	    if(Module1.IsNullOrEmpty(currentBranch))
 	    {
-			retVal = (int)m_drv.BrowseGetFullItemID(new string(szItemDataID), new string((char*)null), ref returnString);    	
+			retVal = m_drv.BrowseGetFullItemID(new string(szItemDataID), new string((char*)null), ref returnString);    	
 	    }
 	    else
 	    {
-			retVal = (int)m_drv.BrowseGetFullItemID(new string(szItemDataID), new string(Module1.asn(currentBranch)), ref returnString);
+			retVal = m_drv.BrowseGetFullItemID(new string(szItemDataID), new string(Module1.GetChars(currentBranch)), ref returnString);
 	    }
 	    // Allocated with StringToHGlobalUni, wide characters as char* reads them, and handed out
 	    // through szItemID. Nothing here frees it, so the native caller owns the block.
-	    returnVal = Marshal.StringToHGlobalUni(returnString);
-	    *(szItemID) = (char*)returnVal.ToPointer();
+	    *szItemID = (char*)Marshal.StringToHGlobalUni(returnString).ToPointer();
 	    return retVal;
 	}
 }
@@ -128,13 +125,13 @@ partial class AppCallback
 
 	public unsafe void mSetServerState(int newState)
 	{
-		Module1.acg(Module1.GetCache(), newState);
+		Module1.SetServerState(Module1.GetCache(), newState);
 	}
 
 	public unsafe void mShutDownRequest(string reason)
 	{
 		//cannot pass in a managed string to unmanaged code
-		Module1.ShutdownServer((char*)((System.IntPtr)System.Runtime.InteropServices.Marshal.StringToHGlobalUni(reason)).ToPointer(), true);
+		Module1.ShutdownServer((char*)Marshal.StringToHGlobalUni(reason).ToPointer(), true);
 	}
 
 	

@@ -83,8 +83,8 @@ internal struct COpcDaUpdateThread { }
 internal struct _EXCEPTION_POINTERS { }
 internal struct IUnknown { }
 internal struct aa { }
-internal struct ae { }
-internal struct ch { }
+internal struct CacheItemArray { }
+internal struct XmlElementArray { }
 internal struct ck { }
 internal struct cl { }
 internal struct ct { }
@@ -92,27 +92,27 @@ internal struct cu { }
 internal struct cv { }
 internal struct cw { }
 internal struct cy { }
-internal struct df { }
-internal struct x { }
-internal struct y { }
+internal struct StringHandle { }
+internal struct StringArray { }
+internal struct PropertyArray { }
 internal struct z { }
 internal struct bt { }
 internal struct ab { internal struct COpcBlock { } internal struct COpcEntry { } }
 internal struct ac { internal struct COpcBlock { } internal struct COpcEntry { } }
-internal struct ad { internal struct COpcBlock { } internal struct COpcEntry { } }
+internal struct GroupItemMap { internal struct COpcBlock { } internal struct COpcEntry { } }
 internal struct ag { internal struct COpcBlock { } internal struct COpcEntry { } }
 internal struct cc { internal struct COpcBlock { } internal struct COpcEntry { } }
 internal struct af { internal struct COpcEntry { } }
 internal struct bm { internal struct COpcEntry { } }
-internal struct ci { internal struct COpcEntry { } }
+internal struct CacheItemMap { internal struct COpcEntry { } }
 internal struct cj { internal struct COpcEntry { } }
 internal struct cm { internal struct CVsBlock { } }
 internal struct cq { internal struct CVsBlock { } }
 internal struct cr { internal struct CVsBlock { } }
-internal struct bs { internal struct CVsBlock { } internal struct CVsNode { } }
+internal struct StringList { internal struct CVsBlock { } internal struct CVsNode { } }
 internal struct cs { internal struct CVsBlock { } }
 internal struct OpcXml { internal struct QName { } }
-internal struct b { internal struct LanguageSupport { } internal struct dj { } internal struct ThisModule { } internal struct Progress { internal enum State { NotStarted } } }
+internal struct CrtImplementationDetails { internal struct LanguageSupport { } internal struct ObjectHandle { } internal struct ThisModule { } internal struct Progress { internal enum State { NotStarted } } }
 internal enum __enative_startup_state { __uninitialized }
 
 internal partial class Module1
@@ -126,11 +126,11 @@ internal partial class Module1
 	internal static __enative_startup_state __native_startup_state;
 	internal static bool we;
 	internal static bool wg;
-	internal static int wh;
-	internal static bool wk;
-	internal static uint wq;
-	internal static unsafe delegate*<void>* wr;
-	internal static unsafe delegate*<void>* ws;
+	internal static int moduleReferenceCount;
+	internal static bool cexitPending;
+	internal static uint __exit_list_size_m;
+	internal static unsafe delegate*<void>* __onexitend_m;
+	internal static unsafe delegate*<void>* __onexitbegin_m;
 
 	/// <summary>The server state last set through AppCallback.mSetServerState.</summary>
 	internal static int ServerState;
@@ -153,119 +153,119 @@ internal partial class Module1
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void* aab(bs.CVsBlock* p0, uint p1);
+	public static extern unsafe void* DeleteBlock(StringList.CVsBlock* p0, uint p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void abw(bm* p0);
+	public static extern unsafe void ClearTable(bm* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void adf(ci* p0);
+	public static extern unsafe void ClearTable(CacheItemMap* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void adi(cj* p0);
+	public static extern unsafe void ClearTable(cj* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void adt(cc* p0);
+	public static extern unsafe void ClearTable(cc* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe ci.COpcEntry* adv(ci* p0, COpcString* p1);
+	public static extern unsafe CacheItemMap.COpcEntry* FindEntry(CacheItemMap* p0, COpcString* p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void ady(ck* p0, uint p1);
+	public static extern unsafe void SetSize(ck* p0, uint p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void adz(cl* p0, uint p1);
+	public static extern unsafe void SetSize(cl* p0, uint p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe int aez(int p0, uint p1, ushort p2, uint p3, uint p4, tagVARIANT* p5, _FILETIME* p6, ushort* p7);
+	public static extern unsafe int ReadCacheItemValue(int p0, uint p1, ushort p2, uint p3, uint p4, tagVARIANT* p5, _FILETIME* p6, ushort* p7);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void aff(COpcDaCacheItem* p0, tagVARIANT* p1);
+	public static extern unsafe void GetCacheItemValue(COpcDaCacheItem* p0, tagVARIANT* p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void agd(COpcDaBuffer* p0);
+	public static extern unsafe void ClearBuffer(COpcDaBuffer* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void age(COpcDaBuffer* p0, uint p1);
+	public static extern unsafe void ResizeBuffer(COpcDaBuffer* p0, uint p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void agj(COpcDaGroupItem* p0);
+	public static extern unsafe void DestroyGroupItem(COpcDaGroupItem* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe COpcDaGroup* agr(COpcDaGroup* p0, COpcDaServer* p1, COpcString* p2);
+	public static extern unsafe COpcDaGroup* ConstructGroup(COpcDaGroup* p0, COpcDaServer* p1, COpcString* p2);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe int ahu(COpcDaGroup* p0, uint p1, uint* p2, uint* p3, int p4, tagVARIANT** p5, ushort** p6, _FILETIME** p7, int** p8);
+	public static extern unsafe int ReadGroupItems(COpcDaGroup* p0, uint p1, uint* p2, uint* p3, int p4, tagVARIANT** p5, ushort** p6, _FILETIME** p7, int** p8);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe int ahv(COpcDaGroup* p0, uint p1, uint* p2, tagOPCITEMVQT* p3, int p4, int** p5);
+	public static extern unsafe int WriteGroupItems(COpcDaGroup* p0, uint p1, uint* p2, tagOPCITEMVQT* p3, int p4, int** p5);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void ait(ab* p0);
+	public static extern unsafe void ClearTable(ab* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void ajd(ae* p0, COpcDaCacheItem** p1);
+	public static extern unsafe void CopyCacheItems(CacheItemArray* p0, COpcDaCacheItem** p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void ajy(ac* p0);
+	public static extern unsafe void ClearTable(ac* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void akb(ad* p0);
+	public static extern unsafe void ClearTable(GroupItemMap* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe ad.COpcEntry* akd(ad* p0, uint* p1, COpcDaCacheItem** p2, int p3);
+	public static extern unsafe GroupItemMap.COpcEntry* FindEntry(GroupItemMap* p0, uint* p1, COpcDaCacheItem** p2, int p3);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe ad.COpcEntry* ake(ad* p0, COpcDaCacheItem** p1);
+	public static extern unsafe GroupItemMap.COpcEntry* GetOrAddEntry(GroupItemMap* p0, COpcDaCacheItem** p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void akh(ct* p0, uint p1);
+	public static extern unsafe void SetSize(ct* p0, uint p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void aki(cu* p0, uint p1);
+	public static extern unsafe void SetSize(cu* p0, uint p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void amm(COpcDaGroupItem* p0, uint p1, float p2);
+	public static extern unsafe void TakeSample(COpcDaGroupItem* p0, uint p1, float p2);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void aoa(af* p0);
+	public static extern unsafe void ClearTable(af* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void aoi(cy* p0, uint p1);
+	public static extern unsafe void SetSize(cy* p0, uint p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void apu(COpcDaUpdateThread* p0);
+	public static extern unsafe void RunUpdateThread(COpcDaUpdateThread* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void aqe(COpcDaWriteThread* p0);
+	public static extern unsafe void RunWriteThread(COpcDaWriteThread* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
@@ -279,61 +279,61 @@ internal partial class Module1
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void aql();
+	public static extern void InitializeDefaultDomainCore();
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void aqz(b.LanguageSupport* p0);
+	public static extern unsafe void InitializeCore(CrtImplementationDetails.LanguageSupport* p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void arc();
+	public static extern void OnLastReferenceReleased();
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern void arn();
-
-	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
-	[SuppressUnmanagedCodeSecurity]
-	[return: MarshalAs(UnmanagedType.U1)]
-	public static extern bool aro();
-
-	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
-	[SuppressUnmanagedCodeSecurity]
-	public static extern void arq();
+	public static extern void InitializeDomain();
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
 	[return: MarshalAs(UnmanagedType.U1)]
-	public static extern bool xa([MarshalAs(UnmanagedType.U1)] bool p0);
+	public static extern bool IsDomainInitialized();
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe uint zl(COpcComObject* p0);
+	public static extern void DomainExitCallback();
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void zp(x* p0, uint p1);
+	[return: MarshalAs(UnmanagedType.U1)]
+	public static extern bool StartServer([MarshalAs(UnmanagedType.U1)] bool p0);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void zy(bt* p0);
+	public static extern unsafe uint ReleaseComObject(COpcComObject* p0);
+
+	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+	[SuppressUnmanagedCodeSecurity]
+	public static extern unsafe void SetSize(StringArray* p0, uint p1);
+
+	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+	[SuppressUnmanagedCodeSecurity]
+	public static extern unsafe void ClearTable(bt* p0);
 
 	/// <summary>Whether the string is missing or empty.</summary>
 	[return: MarshalAs(UnmanagedType.U1)]
-	internal static unsafe bool asm(COpcString* p)
+	internal static unsafe bool IsNullOrEmpty(COpcString* p)
 	{
 		return p == null || p->chars == null || *p->chars == '\0';
 	}
 
 	/// <summary>The string's characters.</summary>
-	internal static unsafe char* asn(COpcString* p)
+	internal static unsafe char* GetChars(COpcString* p)
 	{
 		return p->chars;
 	}
 
 	/// <summary>Sets the cache's server state.</summary>
-	internal static unsafe void acg(COpcDaCache* p, int state)
+	internal static unsafe void SetServerState(COpcDaCache* p, int state)
 	{
 		ServerState = state;
 	}

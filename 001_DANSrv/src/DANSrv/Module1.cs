@@ -20,28 +20,28 @@ internal partial class Module1
 	internal static int uninitialized;
 
 	[FixedAddressValueType]
-	internal static b.Progress.State firstStageState;
+	internal static CrtImplementationDetails.Progress.State firstStageState;
 
 	[FixedAddressValueType]
 	internal static bool defaultDomainFlag;
 
 	[FixedAddressValueType]
-	internal static b.Progress.State secondStageState;
+	internal static CrtImplementationDetails.Progress.State secondStageState;
 
 	[FixedAddressValueType]
 	internal static int initialized;
 
 	[FixedAddressValueType]
-	internal static b.Progress.State thirdStageState;
+	internal static CrtImplementationDetails.Progress.State thirdStageState;
 
 	[FixedAddressValueType]
-	internal static b.Progress.State fourthStageState;
+	internal static CrtImplementationDetails.Progress.State fourthStageState;
 
 	[FixedAddressValueType]
 	internal static uint __exit_list_size_app_domain;
 
 	[FixedAddressValueType]
-	internal static b.dj exitHandle;
+	internal static CrtImplementationDetails.ObjectHandle exitHandle;
 
 	[FixedAddressValueType]
 	internal static unsafe delegate*<void>* __onexitbegin_app_domain;
@@ -284,7 +284,7 @@ internal partial class Module1
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe uint GetChildElements(COpcXmlElement* p0, ch* p1);
+	public static extern unsafe uint GetChildElements(COpcXmlElement* p0, XmlElementArray* p1);
 
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
@@ -837,15 +837,15 @@ internal partial class Module1
 	[return: MarshalAs(UnmanagedType.U1)]
 	internal static unsafe bool OnStartServer(CTSNDaServer* p)
 	{
-		return xa(true);
+		return StartServer(true);
 	}
 
 	internal static void g_StartServer()
 	{
-		xa(false);
+		StartServer(false);
 	}
 
-	internal static unsafe void ClearArray(y* p)
+	internal static unsafe void ClearArray(PropertyArray* p)
 	{
 		// The data pointer sits at offset 0 and the count at offset 4. Both are zeroed after the
 		// free, so a second call frees nothing.
@@ -858,7 +858,7 @@ internal partial class Module1
 		*(int*)p = 0;
 	}
 
-	internal static unsafe COpcDaProperty** GetPropertyAt(y* p, uint uIndex)
+	internal static unsafe COpcDaProperty** GetPropertyAt(PropertyArray* p, uint uIndex)
 	{
 		// Four bytes per element with no bounds check. uIndex must be below the count at offset 4.
 		return (COpcDaProperty**)(*(int*)p + (int)(uIndex * 4u));
@@ -990,8 +990,8 @@ internal partial class Module1
 
 	internal static unsafe COpcDaGroup* CreateGroup(COpcDaServer* p, COpcDaServer* cServer, COpcString* cName)
 	{
-		// If OpcAlloc returns null, no constructor runs and null is returned. If agr throws, the
-		// memory is released through the unwind helper.
+		// If OpcAlloc returns null, no constructor runs and null is returned. If ConstructGroup
+		// throws, the memory is released through the unwind helper.
 		COpcDaGroup* memory = (COpcDaGroup*)OpcAlloc(280u);
 		bool constructed = false;
 		COpcDaGroup* group = null;
@@ -999,7 +999,7 @@ internal partial class Module1
 		{
 			if (memory != null)
 			{
-				group = agr(memory, cServer, cName);
+				group = ConstructGroup(memory, cServer, cName);
 			}
 			constructed = true;
 		}
@@ -1028,7 +1028,7 @@ internal partial class Module1
 
 	internal static unsafe uint Release(CTSNDaServer* p)
 	{
-		return zl((COpcComObject*)((byte*)p - 8));
+		return ReleaseComObject((COpcComObject*)((byte*)p - 8));
 	}
 
 	internal static unsafe uint* GetLocaleIds(COpcCommon* p)
@@ -1086,11 +1086,11 @@ internal partial class Module1
 		return hash;
 	}
 
-	internal static unsafe x* AssignStringArray(x* p, x* cArray)
+	internal static unsafe StringArray* AssignStringArray(StringArray* p, StringArray* cArray)
 	{
-		zp(p, *(uint*)((byte*)cArray + 4));
+		SetSize(p, *(uint*)((byte*)cArray + 4));
 		// Both arrays are indexed with a 4-byte stride up to the source count, so p must hold at
-		// least that many strings once zp has been called.
+		// least that many strings once SetSize has been called.
 		for (uint i = 0u; i < *(uint*)((byte*)cArray + 4); i++)
 		{
 			int offset = (int)i * 4;
@@ -1099,19 +1099,19 @@ internal partial class Module1
 		return p;
 	}
 
-	internal static unsafe void DestroyList(bs* p)
+	internal static unsafe void DestroyList(StringList* p)
 	{
 		ClearBlocks(p);
 	}
 
-	internal static unsafe void ClearBlocks(bs* p)
+	internal static unsafe void ClearBlocks(StringList* p)
 	{
-		bs.CVsBlock* block = (bs.CVsBlock*)*(int*)((byte*)p + 16);
+		StringList.CVsBlock* block = (StringList.CVsBlock*)*(int*)((byte*)p + 16);
 		while (block != null)
 		{
 			// The next link, in the block's first word, is read before the block is released.
-			bs.CVsBlock* next = (bs.CVsBlock*)*(int*)block;
-			aab(block, 1u);
+			StringList.CVsBlock* next = (StringList.CVsBlock*)*(int*)block;
+			DeleteBlock(block, 1u);
 			block = next;
 		}
 		*(int*)((byte*)p + 8) = 0;
@@ -1133,17 +1133,17 @@ internal partial class Module1
 
 	internal static unsafe void DestroyTable(bt* p)
 	{
-		zy(p);
+		ClearTable(p);
 		DeleteArray((void*)*(int*)p);
 	}
 
-	internal static unsafe bs.CVsNode* ConstructNode(bs.CVsNode* p)
+	internal static unsafe StringList.CVsNode* ConstructNode(StringList.CVsNode* p)
 	{
 		ConstructString((COpcString*)((byte*)p + 8));
 		return p;
 	}
 
-	internal static unsafe void DestroyNode(bs.CVsNode* p)
+	internal static unsafe void DestroyNode(StringList.CVsNode* p)
 	{
 		DestroyString((COpcString*)((byte*)p + 8));
 	}
@@ -1247,7 +1247,7 @@ internal partial class Module1
 
 	internal static unsafe void DestroyTable(bm* p)
 	{
-		abw(p);
+		ClearTable(p);
 		DeleteArray((void*)*(int*)p);
 	}
 
@@ -1287,20 +1287,20 @@ internal partial class Module1
 
 	internal static unsafe void DestroyTable(cc* p)
 	{
-		adt(p);
+		ClearTable(p);
 		DeleteArray((void*)*(int*)p);
 	}
 
-	internal static unsafe void DestroyTable(ci* p)
+	internal static unsafe void DestroyTable(CacheItemMap* p)
 	{
-		adf(p);
+		ClearTable(p);
 		DeleteArray((void*)*(int*)p);
 	}
 
 	[return: MarshalAs(UnmanagedType.U1)]
-	internal static unsafe bool LookupCacheItem(ci* p, COpcString* cKey, COpcDaCacheItem** cValue)
+	internal static unsafe bool LookupCacheItem(CacheItemMap* p, COpcString* cKey, COpcDaCacheItem** cValue)
 	{
-		ci.COpcEntry* entry = adv(p, cKey);
+		CacheItemMap.COpcEntry* entry = FindEntry(p, cKey);
 		// On a miss cValue is left untouched, so callers must test the result before reading it.
 		if (entry == null)
 		{
@@ -1312,7 +1312,7 @@ internal partial class Module1
 
 	internal static unsafe void DestroyTable(cj* p)
 	{
-		adi(p);
+		ClearTable(p);
 		DeleteArray((void*)*(int*)p);
 	}
 
@@ -1320,7 +1320,7 @@ internal partial class Module1
 	{
 		*(int*)p = 0;
 		*(int*)((byte*)p + 4) = 0;
-		ady(p, uSize);
+		SetSize(p, uSize);
 		return p;
 	}
 
@@ -1344,7 +1344,7 @@ internal partial class Module1
 	{
 		*(int*)p = 0;
 		*(int*)((byte*)p + 4) = 0;
-		adz(p, uSize);
+		SetSize(p, uSize);
 		return p;
 	}
 
@@ -1369,7 +1369,7 @@ internal partial class Module1
 		OpcFree(p);
 	}
 
-	internal static unsafe void DestroyEntry(ci.COpcEntry* p)
+	internal static unsafe void DestroyEntry(CacheItemMap.COpcEntry* p)
 	{
 		DestroyString((COpcString*)((byte*)p + 4));
 	}
@@ -1457,7 +1457,7 @@ internal partial class Module1
 				{
 					return -1073479674;
 				}
-				aff(p, cValue);
+				GetCacheItemValue(p, cValue);
 				break;
 			case 3u:
 				OpcWriteVariant(cValue, *(ushort*)((byte*)p + 96));
@@ -1489,7 +1489,7 @@ internal partial class Module1
 		return 0;
 	}
 
-	internal static unsafe int GetEnumIndex(COpcDaCacheItem* p, x* cEnumValues, char* szEnumValue)
+	internal static unsafe int GetEnumIndex(COpcDaCacheItem* p, StringArray* cEnumValues, char* szEnumValue)
 	{
 		// A null name and a name with no match both return -1. Duplicate names resolve to the
 		// first index.
@@ -1517,7 +1517,7 @@ internal partial class Module1
 		return -1;
 	}
 
-	internal static unsafe char* GetEnumValue(COpcDaCacheItem* p, x* cEnumValues, int iEnumIndex)
+	internal static unsafe char* GetEnumValue(COpcDaCacheItem* p, StringArray* cEnumValues, int iEnumIndex)
 	{
 		// The signed comparison rejects negative indexes as well as those past the count.
 		if (iEnumIndex >= 0 && iEnumIndex < *(int*)((byte*)cEnumValues + 4))
@@ -1564,7 +1564,7 @@ internal partial class Module1
 
 	internal static unsafe uint Release(COpcDaEnumItem* p)
 	{
-		return zl((COpcComObject*)((byte*)p - 8));
+		return ReleaseComObject((COpcComObject*)((byte*)p - 8));
 	}
 
 	internal static unsafe void FreeMemory22(void* p)
@@ -1595,7 +1595,7 @@ internal partial class Module1
 
 	internal static unsafe void DestroyBuffer(COpcDaBuffer* p)
 	{
-		agd(p);
+		ClearBuffer(p);
 		// Frees the state array at offset 12 and the error array at offset 16, then zeroes the
 		// capacity and both pointers.
 		OpcFree((void*)*(int*)((byte*)p + 12));
@@ -1632,12 +1632,12 @@ internal partial class Module1
 
 	internal static unsafe uint Release(COpcDaGroup* p)
 	{
-		return zl((COpcComObject*)((byte*)p - 8));
+		return ReleaseComObject((COpcComObject*)((byte*)p - 8));
 	}
 
 	internal static unsafe void* DeleteGroupItem(COpcDaGroupItem* p, uint flags)
 	{
-		agj(p);
+		DestroyGroupItem(p);
 		// Bit 0 of flags decides whether the storage is freed after destruction. The pointer is
 		// returned either way.
 		if ((flags & 1u) != 0u)
@@ -1703,12 +1703,12 @@ internal partial class Module1
 	{
 		// This interface is reached 48 bytes into the group object, so the pointer is moved back
 		// to the group before the call.
-		return ahu((COpcDaGroup*)((byte*)p - 48), dwCount, phServer, pdwMaxAge, 0, ppvValues, ppwQualities, ppftTimeStamps, ppErrors);
+		return ReadGroupItems((COpcDaGroup*)((byte*)p - 48), dwCount, phServer, pdwMaxAge, 0, ppvValues, ppwQualities, ppftTimeStamps, ppErrors);
 	}
 
 	internal static unsafe int WriteVQT(COpcDaGroup* p, uint dwCount, uint* phServer, tagOPCITEMVQT* pItemVQT, int** ppErrors)
 	{
-		return ahv((COpcDaGroup*)((byte*)p - 48), dwCount, phServer, pItemVQT, 0, ppErrors);
+		return WriteGroupItems((COpcDaGroup*)((byte*)p - 48), dwCount, phServer, pItemVQT, 0, ppErrors);
 	}
 
 	internal static unsafe int GetCacheItems(COpcDaGroup* p, COpcDaCacheItem*** item)
@@ -1724,7 +1724,7 @@ internal partial class Module1
 			int byteCount = (uint)count <= 1073741823u ? count << 2 : -1;
 			void* items = NewArray((uint)byteCount);
 			*(int*)item = (int)items;
-			ajd((ae*)((byte*)p + 264), (COpcDaCacheItem**)items);
+			CopyCacheItems((CacheItemArray*)((byte*)p + 264), (COpcDaCacheItem**)items);
 		}
 		else
 		{
@@ -1736,26 +1736,26 @@ internal partial class Module1
 
 	internal static unsafe void DestroyTable(ab* p)
 	{
-		ait(p);
+		ClearTable(p);
 		DeleteArray((void*)*(int*)p);
 	}
 
 	internal static unsafe void DestroyTable(ac* p)
 	{
-		ajy(p);
+		ClearTable(p);
 		DeleteArray((void*)*(int*)p);
 	}
 
-	internal static unsafe void DestroyTable(ad* p)
+	internal static unsafe void DestroyTable(GroupItemMap* p)
 	{
-		akb(p);
+		ClearTable(p);
 		DeleteArray((void*)*(int*)p);
 	}
 
 	[return: MarshalAs(UnmanagedType.U1)]
-	internal static unsafe bool LookupGroupItem(ad* p, COpcDaCacheItem** cKey, COpcDaGroupItem** cValue, uint* uBin, int keyNum)
+	internal static unsafe bool LookupGroupItem(GroupItemMap* p, COpcDaCacheItem** cKey, COpcDaGroupItem** cValue, uint* uBin, int keyNum)
 	{
-		ad.COpcEntry* entry = akd(p, uBin, cKey, keyNum);
+		GroupItemMap.COpcEntry* entry = FindEntry(p, uBin, cKey, keyNum);
 		if (entry == null)
 		{
 			return false;
@@ -1764,12 +1764,12 @@ internal partial class Module1
 		return true;
 	}
 
-	internal static unsafe void SetGroupItem(ad* p, COpcDaCacheItem** cKey, COpcDaGroupItem** cValue)
+	internal static unsafe void SetGroupItem(GroupItemMap* p, COpcDaCacheItem** cKey, COpcDaGroupItem** cValue)
 	{
-		*(int*)((byte*)ake(p, cKey) + 8) = *(int*)cValue;
+		*(int*)((byte*)GetOrAddEntry(p, cKey) + 8) = *(int*)cValue;
 	}
 
-	internal static unsafe void ClearArray(ae* p)
+	internal static unsafe void ClearArray(CacheItemArray* p)
 	{
 		uint data = *(uint*)p;
 		if (data != 0u)
@@ -1790,7 +1790,7 @@ internal partial class Module1
 	{
 		*(int*)p = 0;
 		*(int*)((byte*)p + 4) = 0;
-		akh(p, uSize);
+		SetSize(p, uSize);
 		return p;
 	}
 
@@ -1809,7 +1809,7 @@ internal partial class Module1
 	{
 		*(int*)p = 0;
 		*(int*)((byte*)p + 4) = 0;
-		aki(p, uSize);
+		SetSize(p, uSize);
 		return p;
 	}
 
@@ -1995,14 +1995,14 @@ internal partial class Module1
 		OpcFree(p);
 	}
 
-	internal static unsafe ad.COpcBlock* ConstructBlock(ad.COpcBlock* p, uint uBlockSize)
+	internal static unsafe GroupItemMap.COpcBlock* ConstructBlock(GroupItemMap.COpcBlock* p, uint uBlockSize)
 	{
 		*(int*)p = 0;
 		*(int*)((byte*)p + 4) = 0;
 		uint byteCount = uBlockSize <= 268435455u ? uBlockSize * 16u : uint.MaxValue;
-		ad.COpcEntry* entries = (ad.COpcEntry*)OpcAlloc(byteCount);
+		GroupItemMap.COpcEntry* entries = (GroupItemMap.COpcEntry*)OpcAlloc(byteCount);
 		bool constructed = false;
-		ad.COpcEntry* result = null;
+		GroupItemMap.COpcEntry* result = null;
 		try
 		{
 			if (entries != null)
@@ -2093,7 +2093,7 @@ internal partial class Module1
 		// while a device read asks for age 0.
 		uint maxAge = dwSource == 1u ? uint.MaxValue : 0u;
 		ushort* quality = (ushort*)((byte*)cState + 12);
-		int hr = aez(*(int*)p, lcid, *(ushort*)((byte*)p + 28), maxAge, 0u, (tagVARIANT*)((byte*)cState + 16), (_FILETIME*)((byte*)cState + 4), quality);
+		int hr = ReadCacheItemValue(*(int*)p, lcid, *(ushort*)((byte*)p + 28), maxAge, 0u, (tagVARIANT*)((byte*)cState + 16), (_FILETIME*)((byte*)cState + 4), quality);
 		if (hr < 0)
 		{
 			return hr;
@@ -2110,7 +2110,7 @@ internal partial class Module1
 
 	internal static unsafe int ReadItem(COpcDaGroupItem* p, uint dwMaxAge, uint lcid, tagVARIANT* cValue, _FILETIME* ftTimestamp, ushort* wQuality)
 	{
-		return aez(*(int*)p, lcid, *(ushort*)((byte*)p + 28), dwMaxAge, 0u, cValue, ftTimestamp, wQuality);
+		return ReadCacheItemValue(*(int*)p, lcid, *(ushort*)((byte*)p + 28), dwMaxAge, 0u, cValue, ftTimestamp, wQuality);
 	}
 
 	internal static unsafe uint SampleItem(COpcDaGroupItem* p, [MarshalAs(UnmanagedType.U1)] bool bDoSample, uint updTick, uint uInterval, uint lcid, uint uUpdateRate, float fltDeadband)
@@ -2130,7 +2130,7 @@ internal partial class Module1
 		}
 		if (bDoSample)
 		{
-			amm(p, lcid, fltDeadband);
+			TakeSample(p, lcid, fltDeadband);
 		}
 		if (due)
 		{
@@ -2185,17 +2185,17 @@ internal partial class Module1
 	{
 		if (*(int*)((byte*)p + 40) != bBufferEnabled)
 		{
-			// Any nonzero input is stored as 1. age is called with 16 when buffering is turned on
-			// and with 1 when it is turned off, and only when the stored value changes.
+			// Any nonzero input is stored as 1. ResizeBuffer is called with 16 when buffering is
+			// turned on and with 1 when it is turned off, and only when the stored value changes.
 			int enabled = bBufferEnabled != 0 ? 1 : 0;
 			*(int*)((byte*)p + 40) = enabled;
 			if (enabled != 0)
 			{
-				age((COpcDaBuffer*)((byte*)p + 84), 16u);
+				ResizeBuffer((COpcDaBuffer*)((byte*)p + 84), 16u);
 			}
 			else
 			{
-				age((COpcDaBuffer*)((byte*)p + 84), 1u);
+				ResizeBuffer((COpcDaBuffer*)((byte*)p + 84), 1u);
 			}
 		}
 	}
@@ -2229,7 +2229,7 @@ internal partial class Module1
 
 	internal static unsafe void DestroyTable(af* p)
 	{
-		aoa(p);
+		ClearTable(p);
 		DeleteArray((void*)*(int*)p);
 	}
 
@@ -2237,7 +2237,7 @@ internal partial class Module1
 	{
 		*(int*)p = 0;
 		*(int*)((byte*)p + 4) = 0;
-		aoi(p, uSize);
+		SetSize(p, uSize);
 		return p;
 	}
 
@@ -2360,8 +2360,8 @@ internal partial class Module1
 
 	internal static unsafe uint UpdateThreadProc(void* lpParameter)
 	{
-		// Thread entry point. Returns 0 as the thread exit code once apu returns.
-		apu((COpcDaUpdateThread*)lpParameter);
+		// Thread entry point. Returns 0 as the thread exit code once RunUpdateThread returns.
+		RunUpdateThread((COpcDaUpdateThread*)lpParameter);
 		return 0u;
 	}
 
@@ -2372,7 +2372,7 @@ internal partial class Module1
 
 	internal static unsafe uint WriteThreadProc(void* lpParameter)
 	{
-		aqe((COpcDaWriteThread*)lpParameter);
+		RunWriteThread((COpcDaWriteThread*)lpParameter);
 		return 0u;
 	}
 
@@ -2426,34 +2426,34 @@ internal partial class Module1
 
 	internal static void ResetThirdStageState()
 	{
-		thirdStageState = b.Progress.State.NotStarted;
+		thirdStageState = CrtImplementationDetails.Progress.State.NotStarted;
 	}
 
 	internal static void ResetSecondStageState()
 	{
-		secondStageState = b.Progress.State.NotStarted;
+		secondStageState = CrtImplementationDetails.Progress.State.NotStarted;
 	}
 
 	internal static void ResetFourthStageState()
 	{
-		fourthStageState = b.Progress.State.NotStarted;
+		fourthStageState = CrtImplementationDetails.Progress.State.NotStarted;
 	}
 
 	internal static void ResetFirstStageState()
 	{
-		firstStageState = b.Progress.State.NotStarted;
+		firstStageState = CrtImplementationDetails.Progress.State.NotStarted;
 	}
 
-	internal static unsafe void InitializeDefaultDomain(b.LanguageSupport* p)
+	internal static unsafe void InitializeDefaultDomain(CrtImplementationDetails.LanguageSupport* p)
 	{
-		SetHandleTarget((df*)p, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
-		aql();
+		SetHandleTarget((StringHandle*)p, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
+		InitializeDefaultDomainCore();
 	}
 
 	[DebuggerStepThrough]
-	internal static unsafe void RegisterUnloadEvents(b.LanguageSupport* p)
+	internal static unsafe void RegisterUnloadEvents(CrtImplementationDetails.LanguageSupport* p)
 	{
-		SetHandleTarget((df*)p, "The C++ module failed to load during registration for the unload events.\n");
+		SetHandleTarget((StringHandle*)p, "The C++ module failed to load during registration for the unload events.\n");
 		// The stage text is stored before registering, so a failure here reports this step.
 		RegisterModuleUninitializer(new EventHandler(DomainUnload));
 	}
@@ -2467,13 +2467,13 @@ internal partial class Module1
 	{
 		_exit_callback();
 		we = false;
-		if (wk)
+		if (cexitPending)
 		{
 			_cexit();
 			// Returning the startup state to __uninitialized lets ShouldInitializeNative report
 			// true again on a later load.
 			__native_startup_state = __enative_startup_state.__uninitialized;
-			wk = false;
+			cexitPending = false;
 		}
 		wg = false;
 		return 0;
@@ -2487,30 +2487,30 @@ internal partial class Module1
 		// Teardown therefore runs once even if the unload event arrives more than once.
 		if (initialized != 0 && Interlocked.Exchange(ref uninitialized, 1) == 0)
 		{
-			// The reference is dropped before the exit callbacks run, but arc runs only after
-			// them, and only for the last reference.
-			bool lastReference = Interlocked.Decrement(ref wh) == 0;
+			// The reference is dropped before the exit callbacks run, but OnLastReferenceReleased
+			// runs only after them, and only for the last reference.
+			bool lastReference = Interlocked.Decrement(ref moduleReferenceCount) == 0;
 			_app_exit_callback();
 			if (lastReference)
 			{
-				arc();
+				OnLastReferenceReleased();
 			}
 		}
 	}
 
 	[ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
 	[DebuggerStepThrough]
-	internal static unsafe void Cleanup(b.LanguageSupport* p, Exception innerException)
+	internal static unsafe void Cleanup(CrtImplementationDetails.LanguageSupport* p, Exception innerException)
 	{
 		try
 		{
 			// Mirrors DomainUnload for a load that failed after taking its reference. Any failure
 			// here is wrapped together with the original load failure rather than replacing it.
-			bool lastReference = Interlocked.Decrement(ref wh) == 0;
+			bool lastReference = Interlocked.Decrement(ref moduleReferenceCount) == 0;
 			AppExitCallback();
 			if (lastReference)
 			{
-				arc();
+				OnLastReferenceReleased();
 			}
 		}
 		catch (Exception exception)
@@ -2525,7 +2525,7 @@ internal partial class Module1
 
 	[DebuggerStepThrough]
 	[ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
-	internal static unsafe void Initialize(b.LanguageSupport* p)
+	internal static unsafe void Initialize(CrtImplementationDetails.LanguageSupport* p)
 	{
 		bool referenceTaken = false;
 		RuntimeHelpers.PrepareConstrainedRegions();
@@ -2533,21 +2533,21 @@ internal partial class Module1
 		{
 			// Each stage stores its own failure text in the handle before it runs.
 			// ThrowModuleLoadException then reports whichever stage text was stored last.
-			SetHandleTarget((df*)p, "The C++ module failed to load.\n");
+			SetHandleTarget((StringHandle*)p, "The C++ module failed to load.\n");
 			RuntimeHelpers.PrepareConstrainedRegions();
 			// The empty try with its work in the finally block ties the reference count increment
 			// to the flag. Inside this constrained region a thread abort cannot land between the
-			// two. The catch blocks below then call Cleanup, which decrements wh, only when the
-			// increment really happened.
+			// two. The catch blocks below then call Cleanup, which decrements moduleReferenceCount,
+			// only when the increment really happened.
 			try
 			{
 			}
 			finally
 			{
-				Interlocked.Increment(ref wh);
+				Interlocked.Increment(ref moduleReferenceCount);
 				referenceTaken = true;
 			}
-			aqz(p);
+			InitializeCore(p);
 		}
 		catch (Exception exception)
 		{
@@ -2555,7 +2555,7 @@ internal partial class Module1
 			{
 				Cleanup(p, exception);
 			}
-			ThrowModuleLoadException(GetHandleTarget((df*)p), exception);
+			ThrowModuleLoadException(GetHandleTarget((StringHandle*)p), exception);
 		}
 		catch
 		{
@@ -2563,23 +2563,23 @@ internal partial class Module1
 			{
 				Cleanup(p, null);
 			}
-			ThrowModuleLoadException(GetHandleTarget((df*)p), (Exception)null);
+			ThrowModuleLoadException(GetHandleTarget((StringHandle*)p), (Exception)null);
 		}
 	}
 
-	internal static unsafe b.LanguageSupport* ConstructLanguageSupport(b.LanguageSupport* p)
+	internal static unsafe CrtImplementationDetails.LanguageSupport* ConstructLanguageSupport(CrtImplementationDetails.LanguageSupport* p)
 	{
-		ConstructHandle((df*)p);
+		ConstructHandle((StringHandle*)p);
 		return p;
 	}
 
-	internal static unsafe void DestroyLanguageSupport(b.LanguageSupport* p)
+	internal static unsafe void DestroyLanguageSupport(CrtImplementationDetails.LanguageSupport* p)
 	{
-		DestroyHandle((df*)p);
+		DestroyHandle((StringHandle*)p);
 	}
 
 	[DebuggerStepThrough]
-	internal static unsafe df* ConstructHandle(df* p)
+	internal static unsafe StringHandle* ConstructHandle(StringHandle* p)
 	{
 		// The handle is allocated with no target and stored as a 32-bit value in the first word of
 		// p.
@@ -2589,7 +2589,7 @@ internal partial class Module1
 	}
 
 	[DebuggerStepThrough]
-	internal static unsafe void DestroyHandle(df* p)
+	internal static unsafe void DestroyHandle(StringHandle* p)
 	{
 		GCHandle handle = (GCHandle)new IntPtr(*(int*)p);
 		// The word is zeroed after the free. GCHandle.Free throws if this runs twice on the same
@@ -2599,14 +2599,14 @@ internal partial class Module1
 	}
 
 	[DebuggerStepThrough]
-	internal static unsafe df* SetHandleTarget(df* p, string t)
+	internal static unsafe StringHandle* SetHandleTarget(StringHandle* p, string t)
 	{
 		GCHandle handle = (GCHandle)new IntPtr(*(int*)p);
 		handle.Target = t;
 		return p;
 	}
 
-	internal static unsafe string GetHandleTarget(df* p)
+	internal static unsafe string GetHandleTarget(StringHandle* p)
 	{
 		GCHandle handle = (GCHandle)new IntPtr(*(int*)p);
 		return (string)handle.Target;
@@ -2614,19 +2614,20 @@ internal partial class Module1
 
 	internal static unsafe void RegisterAtExit()
 	{
-		_atexit_m_appdomain((delegate*<void>)(&arq));
+		_atexit_m_appdomain((delegate*<void>)(&DomainExitCallback));
 	}
 
 	[DebuggerStepThrough]
 	[return: MarshalAs(UnmanagedType.U1)]
 	internal static bool IsDomainReady()
 	{
-		if (!aro())
+		if (!IsDomainInitialized())
 		{
-			// arn runs only when aro reports false. aro is then asked again for the result.
-			arn();
+			// InitializeDomain runs only when IsDomainInitialized reports false.
+			// IsDomainInitialized is then asked again for the result.
+			InitializeDomain();
 		}
-		return aro();
+		return IsDomainInitialized();
 	}
 
 	[DebuggerStepThrough]
@@ -2639,9 +2640,9 @@ internal partial class Module1
 			// equal to its begin. AllocHGlobal throws on failure instead of returning null. Only
 			// this variant returns 0 when the domain is not ready.
 			IntPtr memory = Marshal.AllocHGlobal(128);
-			ws = (delegate*<void>*)memory.ToPointer();
-			wr = ws;
-			wq = 32u;
+			__onexitbegin_m = (delegate*<void>*)memory.ToPointer();
+			__onexitend_m = __onexitbegin_m;
+			__exit_list_size_m = 32u;
 			result = 1;
 		}
 		return result;
@@ -2662,7 +2663,7 @@ internal partial class Module1
 	}
 
 	[DebuggerStepThrough]
-	internal static unsafe ValueType GetHandle(b.dj* p)
+	internal static unsafe ValueType GetHandle(CrtImplementationDetails.ObjectHandle* p)
 	{
 		uint value = *(uint*)p;
 		// A zero word returns null instead of a GCHandle.
@@ -2676,7 +2677,7 @@ internal partial class Module1
 	[DebuggerStepThrough]
 	internal static ModuleHandle GetThisModuleHandle()
 	{
-		return typeof(b.ThisModule).Module.ModuleHandle;
+		return typeof(CrtImplementationDetails.ThisModule).Module.ModuleHandle;
 	}
 
 	[DebuggerStepThrough]
