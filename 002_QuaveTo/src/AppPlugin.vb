@@ -4,14 +4,14 @@ Public Class AppPlugin
     Private Adapter As clsQUAVOVEXGenAdapter
 
     ' Used to add server items
-    Public Function CreateServerItems(ByVal pszParamas As String) As Integer
+    Public Function CreateServerItems(ByVal pszParams As String) As Integer
 
         If Adapter Is Nothing Then
             ' Nothing converted to Integer is 0, so each forwarding method reports 0 when there is
             ' no adapter.
             Return Nothing
         Else
-            Return Adapter.CreateServerItems(pszParamas)
+            Return Adapter.CreateServerItems(pszParams)
         End If
     End Function
 

@@ -87,7 +87,7 @@ Public Class clsQUAVOVEXGenAdapter
               Config.Items(iCount).itemDefs.properties = New PropertyDef(0) {}
               Config.Items(iCount).itemDefs.properties(0) = New PropertyDef(OPCPROPERTIES.OPC_PROP_EU, "EUUnits", "Units", QUAVOVEXCfg.Devices(N).Units)
               'call back into generic server to add item to internal OPC server
-              GenericServer.AddItem(iCount, Config.Items(iCount).name, 1, Config.Items(iCount).Value, OPCQuality.GOOD, System.DateTime.Now, 1000)
+              GenericServer.AddItem(iCount, Config.Items(iCount).name, OPCAccess.READABLE, Config.Items(iCount).Value, OPCQuality.GOOD, System.DateTime.Now, 1000)
               iCount = iCount + 1
           End Select
 
@@ -100,13 +100,13 @@ Public Class clsQUAVOVEXGenAdapter
               Config.Items(iCount).itemDefs.properties = New PropertyDef(0) {}
               Config.Items(iCount).itemDefs.properties(0) = New PropertyDef(OPCPROPERTIES.OPC_PROP_EU, "EUUnits", "Units", QUAVOVEXCfg.Devices(N).Units)
               'call back into generic server to add item to internal OPC server
-              GenericServer.AddItem(iCount, Config.Items(iCount).name, 3, Config.Items(iCount).Value, OPCQuality.GOOD, System.DateTime.Now, 1000)
+              GenericServer.AddItem(iCount, Config.Items(iCount).name, OPCAccess.READWRITEABLE, Config.Items(iCount).Value, OPCQuality.GOOD, System.DateTime.Now, 1000)
               iCount = iCount + 1
           End Select
 
           'read-only item - units
           Config.Items(iCount) = Config.NewItem(QUAVOVEXCfg.Devices(N).Name & ".Units", N, OPCAccess.READABLE, QUAVOVEXCfg.Devices(N).Units, OPCQuality.GOOD)
-          GenericServer.AddItem(iCount, Config.Items(iCount).name, 1, Config.Items(iCount).Value, OPCQuality.GOOD, System.DateTime.Now, 1000)
+          GenericServer.AddItem(iCount, Config.Items(iCount).name, OPCAccess.READABLE, Config.Items(iCount).Value, OPCQuality.GOOD, System.DateTime.Now, 1000)
           iCount = iCount + 1
 
 
@@ -121,7 +121,7 @@ Public Class clsQUAVOVEXGenAdapter
       myThread.Start()
 
       'return success
-      Return 0
+      Return S_OK
 
     Catch ex As Exception
       'return error
@@ -217,7 +217,7 @@ Public Class clsQUAVOVEXGenAdapter
     Next N
 
     'return SUCCESS
-    Return 0
+    Return S_OK
 
   End Function
 

@@ -73,25 +73,25 @@ Public Class clsRS232PortMgr
     If myPort Is Nothing Then
 
       'create a real serial port object and initialize
-      Dim myN82 As IO.Ports.SerialPort = New IO.Ports.SerialPort
+      Dim objRS232 As IO.Ports.SerialPort = New IO.Ports.SerialPort
       Try
-        myN82.PortName = "COM" & CInt(PortNum)
-        myN82.BaudRate = 9600
-        myN82.DataBits = 8
-        myN82.StopBits = IO.Ports.StopBits.One
-        myN82.Parity = IO.Ports.Parity.None
+        objRS232.PortName = "COM" & CInt(PortNum)
+        objRS232.BaudRate = 9600
+        objRS232.DataBits = 8
+        objRS232.StopBits = IO.Ports.StopBits.One
+        objRS232.Parity = IO.Ports.Parity.None
 
-        myN82.ReadBufferSize = 256
-        myN82.WriteBufferSize = 256
+        objRS232.ReadBufferSize = 256
+        objRS232.WriteBufferSize = 256
 
         ' Open throws when the port is missing or held by another process, and the method returns
         ' Nothing.
-        myN82.Open()
-        If Not myN82.IsOpen Then
+        objRS232.Open()
+        If Not objRS232.IsOpen Then
           Return Nothing
         End If
 
-        myN82.Close()
+        objRS232.Close()
 
       Catch ex As Exception
         Return Nothing
@@ -99,7 +99,7 @@ Public Class clsRS232PortMgr
 
       'create the port item
       myPort = New mPort
-      myPort.objRS232 = myN82
+      myPort.objRS232 = objRS232
       myPort.ClientCount = 0
 
       'add the port to the collection
@@ -174,11 +174,11 @@ Public Class clsRS232PortMgr
   ''' again.
   ''' </summary>
   Public Function PortExists(ByVal PortNum As Integer) As Boolean
-    Dim n82Ret As IO.Ports.SerialPort = GetCommPortRef(PortNum)
-    If n82Ret Is Nothing Then
+    Dim objRS232 As IO.Ports.SerialPort = GetCommPortRef(PortNum)
+    If objRS232 Is Nothing Then
       Return False
     Else
-      n82Ret = Nothing
+      objRS232 = Nothing
       ReleaseCommPortRef(PortNum)
       Return True
     End If

@@ -641,7 +641,7 @@ Public Class frmConfig
         AddXMLItem(writer, "comtimeout", "1000")
 
         writer.WriteComment("Maximum number of devices")
-        AddXMLItem(writer, "maxdevices", CType(8, String))
+        AddXMLItem(writer, "maxdevices", CType(MAXDEVICES, String))
 
         writer.WriteEndElement()
     End Sub
