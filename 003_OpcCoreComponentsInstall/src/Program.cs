@@ -15,7 +15,7 @@ namespace OpcCoreComponentsInstall
         private const int ERROR_FILE_NOT_FOUND = 0x2;
         private const int ERROR_ACCESS_DENIED = 0x5;
 
-        private static bool silant = true;
+        private static bool silent = true;
         private static bool hasError = false;
         static void Main(string[] args)
         {
@@ -38,7 +38,7 @@ namespace OpcCoreComponentsInstall
                     }
                     if(arg == "-nonsilent")
                     {
-                        silant = false;
+                        silent = false;
                     }                    
                 }
             }
@@ -120,8 +120,7 @@ namespace OpcCoreComponentsInstall
         {
             Process p = new Process();
 
-            Assembly NOTMyAssembly = Assembly.GetExecutingAssembly();
-            string assemblyLocation = NOTMyAssembly.Location;
+            string assemblyLocation = Assembly.GetExecutingAssembly().Location;
             int index = assemblyLocation.LastIndexOf('\\');
             // Keeps the trailing backslash so the DLL name can be appended directly, for example
             // "C:\Tools\" + "opcproxy.dll".
@@ -134,13 +133,13 @@ namespace OpcCoreComponentsInstall
                 {
                     // With /s regsvr32 shows no message boxes. The -nonsilent switch drops it so
                     // each result is shown.
-                    string silant_str = " /s ";
-                    if (!silant)
+                    string silent_str = " /s ";
+                    if (!silent)
                     {
-                        silant_str = " ";
+                        silent_str = " ";
                     }
                     p.StartInfo.FileName = Environment.ExpandEnvironmentVariables(@"%SystemRoot%\system32\regsvr32.exe");
-                    p.StartInfo.Arguments = cmd + silant_str + "\"" + fileName + "\"";
+                    p.StartInfo.Arguments = cmd + silent_str + "\"" + fileName + "\"";
                     p.StartInfo.CreateNoWindow = true;
                     // regsvr32 is waited for, and a non-zero exit code counts as an error.
                     if (!p.Start())
