@@ -9,9 +9,9 @@
 top=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 RUN_DIR=${RUN_DIR:-$top/run}
 KIT='C:/Program Files/Example Labs/RS232 Device Interface Kit'
-QUAVETO=$top/002_QuaveTo/src/bin/Debug/net48/QuaveTo.exe
-DANSRV=$top/001_DANSrv/src/bin/Debug/net48/DANSrv.exe
-INSTALLER=$top/003_OpcCoreComponentsInstall/src/bin/Debug/net48/OpcCoreComponentsInstall.exe
+QUAVETO=$top/QuaveTo/src/bin/Debug/net48/QuaveTo.exe
+DANSRV=$top/DANSrv/src/bin/Debug/net48/DANSrv.exe
+INSTALLER=$top/OpcCoreComponentsInstall/src/bin/Debug/net48/OpcCoreComponentsInstall.exe
 REGSVR32=$top/stubs/regsvr32/bin/Debug/net48/regsvr32.exe
 INSTRUMENT=$top/stubs/SerialDevice/bin/Debug/net48/SerialDevice.exe
 PTYSHIM=$top/stubs/bin/ptyshim.so
